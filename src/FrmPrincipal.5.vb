@@ -129,6 +129,7 @@ Partial Public Class FrmPrincipal
                                 ' is set, so sending never runs when loading stops earlier.
                                 ws = New WebServicesNFe(CodigoDoEstado, TipoDoAmbiente, ocertificadoGlobal)
                                 TimerEnvio.Enabled = True
+                                TimeDownload.Enabled = True
                             Else
                                 MsgBox("Nenhum Cetificado foi Selecionado, a aplicação será encerrada")
                                 End

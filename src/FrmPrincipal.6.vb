@@ -53,7 +53,7 @@ Partial Public Class FrmPrincipal
                                 If consrec.GetElementsByTagName("infProt").Item(0)("cStat").InnerText = "100" Then
                                     nProt = consrec.GetElementsByTagName("infProt").Item(0)("nProt").InnerText
                                     chnfe = consrec.GetElementsByTagName("chNFe").Item(0).InnerText
-                                    NumNfe = CType(Mid(chnfe, 36, 8), Integer)
+                                    NumNfe = CType(Mid(chnfe, 26, 9), Integer)
                                     GERACODIGODEBARRAS(chnfe, nomearquivo)
                                     GERAXMLCOMPROTOCOLO(nomearquivo, consrec.OuterXml)
 
@@ -292,7 +292,7 @@ Partial Public Class FrmPrincipal
             If ASCII < 48 Then ASCII = ASCII + 5 Else _
             If ASCII > 53 Then ASCII = ASCII - 3
         Loop
-        X = Chr$(ASCII)
+        X = Chr(ASCII)
 
         ' caracter 2
         ASCII = Val(Mid$(CNPJ_Extraido, 2, 1)) + _
@@ -306,7 +306,7 @@ Partial Public Class FrmPrincipal
             If ASCII < 48 Then ASCII = ASCII + 4 Else _
             If ASCII > 53 Then ASCII = ASCII - 2
         Loop
-        Y = Chr$(ASCII)
+        Y = Chr(ASCII)
 
         ' caracter 3
         ASCII = Val(Mid$(CNPJ_Extraido, 3, 1)) + _
@@ -320,7 +320,7 @@ Partial Public Class FrmPrincipal
             If ASCII < 48 Then ASCII = ASCII + 7 Else _
             If ASCII > 53 Then ASCII = ASCII - 5
         Loop
-        W = Chr$(ASCII)
+        W = Chr(ASCII)
 
 
         ' caracter 4
@@ -336,7 +336,7 @@ Partial Public Class FrmPrincipal
             If ASCII < 48 Then ASCII = ASCII + 6 Else _
             If ASCII > 53 Then ASCII = ASCII - 4
         Loop
-        Z = Chr$(ASCII)
+        Z = Chr(ASCII)
 
         S = X & Y & W & Z
 
