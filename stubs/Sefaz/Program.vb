@@ -347,25 +347,24 @@ Module Program
             cStat = "572" : xMotivo = "Rejeição: Erro Atributo ID do evento não corresponde a concatenação dos campos (""ID"" + tpEvento + chNFe + nSeqEvento)"
         ElseIf xEvento = "" Then
             cStat = "490" : xMotivo = "Rejeição: Tipo de evento não suportado"
-        ElseIf Events.Contains(tp & "|" & ch & "|" & seqN) Then
-            cStat = "573" : xMotivo = "Rejeição: Duplicidade de evento"
-        ElseIf tp.StartsWith("1") Then
-            ' Emitter's events: the note must be known and authorized here, and the author must be its emitter.
-            If n Is Nothing Then
-                cStat = "217" : xMotivo = "Rejeição: NF-e não consta na base de dados da SEFAZ"
-            ElseIf authorId.PadLeft(14, "0"c) <> ch.Substring(6, 14) Then
-                cStat = "574" : xMotivo = "Rejeição: O autor do evento diverge do emissor da NF-e"
-            ElseIf n.Cancelled Then
-                cStat = "218" : xMotivo = "Rejeição: NF-e já está cancelada na base de dados da SEFAZ"
-            ElseIf tp = "110111" AndAlso T(inf, "nProt") <> n.NProt Then
-                cStat = "222" : xMotivo = "Rejeição: Protocolo de Autorização de Uso difere do cadastrado"
-            ElseIf tp = "110110" AndAlso T(inf, "xCorrecao").Length < 15 Then
-                cStat = "225" : xMotivo = "Rejeição: Falha no Schema XML do evento (xCorrecao com menos de 15 caracteres)"
-            End If
-        ElseIf n Is Nothing OrElse n.Dest = "" OrElse n.Dest <> authorId Then
+        ElseIf tp.StartsWith("1") AndAlso n Is Nothing Then
+            cStat = "217" : xMotivo = "Rejeição: NF-e não consta na base de dados da SEFAZ"
+        ElseIf tp.StartsWith("1") AndAlso authorId.PadLeft(14, "0"c) <> ch.Substring(6, 14) Then
+            ' Emitter's events: the author must be the note's emitter.
+            cStat = "574" : xMotivo = "Rejeição: O autor do evento diverge do emissor da NF-e"
+        ElseIf tp.StartsWith("2") AndAlso (n Is Nothing OrElse n.Dest = "" OrElse n.Dest <> authorId) Then
             ' Recipient's manifestation: only on a note addressed to the event's author.
             cStat = "494" : xMotivo = "Rejeição: Chave de Acesso inexistente"
-        ElseIf tp <> "210210" AndAlso {"210200", "210220", "210240"}.Any(Function(o) o <> tp AndAlso Events.Contains(o & "|" & ch & "|1")) Then
+        ElseIf Events.Contains(tp & "|" & ch & "|" & seqN) Then
+            cStat = "573" : xMotivo = "Rejeição: Duplicidade de evento"
+        ElseIf tp.StartsWith("1") AndAlso n.Cancelled Then
+            cStat = "218" : xMotivo = "Rejeição: NF-e já está cancelada na base de dados da SEFAZ"
+        ElseIf tp = "110111" AndAlso T(inf, "nProt") <> n.NProt Then
+            cStat = "222" : xMotivo = "Rejeição: Protocolo de Autorização de Uso difere do cadastrado"
+        ElseIf tp = "110110" AndAlso T(inf, "xCorrecao").Length < 15 Then
+            cStat = "225" : xMotivo = "Rejeição: Falha no Schema XML do evento (xCorrecao com menos de 15 caracteres)"
+        ElseIf {"210200", "210220", "210240"}.Contains(tp) AndAlso
+               {"210200", "210220", "210240"}.Any(Function(o) o <> tp AndAlso Events.Contains(o & "|" & ch & "|1")) Then
             cStat = "596" : xMotivo = "Rejeição: Evento conflitante: já existe outra manifestação conclusiva do destinatário para esta NF-e"
         End If
         Dim nProt = ""
