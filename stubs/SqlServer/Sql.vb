@@ -27,10 +27,11 @@ End Class
 
 Public Class Engine
     Shared ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
-    Const IC = RegexOptions.IgnoreCase
+    Const IC As RegexOptions = RegexOptions.IgnoreCase
     ' table -> column -> declared type, read back from SQLite (case-insensitive, like SQL Server)
     Shared Tables As Dictionary(Of String, Dictionary(Of String, String))
     ' what Mono.Data.Sqlite reports for columns without a declared type (expressions)
+    Shared ReadOnly Word As New Regex("\G\w+")
     Shared ReadOnly NetNames As String() = {"Object", "Int64", "Double", "String", "Byte[]", "DBNull", "DateTime"}
     Public Db As SqliteConnection
     Public InTran As Boolean
@@ -66,10 +67,10 @@ Public Class Engine
         Return res
     End Function
 
-    ' Splits on ";" outside quotes and drops comments. T-SQL's "set dateformat dmy insert ..." has
-    ' no ";" after the SET; Exec takes that prefix off.
+    ' Splits on ";" outside quotes and comments, and where a statement's first keyword follows
+    ' another statement without one ("set dateformat dmy insert ...", "insert ... select ...").
     Private Shared Function SplitBatch(sql As String) As List(Of String)
-        Dim list As New List(Of String), sb As New StringBuilder, q As Char = ChrW(0), i = 0
+        Dim list As New List(Of String), sb As New StringBuilder, q As Char = ChrW(0), i = 0, depth = 0
         While i < sql.Length
             Dim c = sql(i)
             If q <> ChrW(0) Then
@@ -85,17 +86,35 @@ Public Class Engine
                 Dim e = sql.IndexOf("*/", i + 2)
                 i = If(e < 0, sql.Length, e + 2)
                 Continue While
+            ElseIf c = "("c OrElse c = ")"c Then
+                depth += If(c = "("c, 1, -1)
             ElseIf c = ";"c Then
                 list.Add(sb.ToString())
                 sb.Clear()
                 i += 1
                 Continue While
+            ElseIf depth = 0 AndAlso Char.IsLetter(c) AndAlso (i = 0 OrElse Not (Char.IsLetterOrDigit(sql(i - 1)) OrElse "_@#.".Contains(sql(i - 1)))) Then
+                If StartsStatement(Word.Match(sql, i).Value.ToLower(), sb.ToString().Trim().ToLower()) Then
+                    list.Add(sb.ToString())
+                    sb.Clear()
+                End If
             End If
             sb.Append(c)
             i += 1
         End While
         list.Add(sb.ToString())
         Return list.Where(Function(s) s.Trim() <> "").ToList()
+    End Function
+
+    Private Shared Function StartsStatement(word As String, cur As String) As Boolean
+        If cur = "" Then Return False
+        Select Case word
+            Case "insert", "update", "delete", "create", "drop", "alter" : Return True
+            Case "select" : Return Not (cur.StartsWith("insert") AndAlso Not Regex.IsMatch(cur, "\b(values|select)\b")) AndAlso
+                                   Not Regex.IsMatch(cur, "\b(union|all|except|intersect)$")
+            Case "set" : Return Not cur.StartsWith("update") OrElse Regex.IsMatch(cur, "\bset\b")
+        End Select
+        Return False
     End Function
 
     Private Function Exec(st As String, prm As Dictionary(Of String, Object), ByRef scope As Object) As Result
@@ -124,13 +143,13 @@ Public Class Engine
         st = Regex.Replace(st, "\bgetdate\s*\(\s*\)", "datetime('now','localtime')", IC)
         st = Regex.Replace(st, "\bscope_identity\s*\(\s*\)", "@scope_identity", IC)
         m = Regex.Match(st, "^\s*select\s+top\s*\(?\s*(\d+)\s*\)?", IC)
-        If m.Success Then st = "select" & st.Substring(m.Length) & " limit " & m.Groups(1).Value
+        If m.Success Then st = "select " & st.Substring(m.Length) & " limit " & m.Groups(1).Value
         Dim tabs = Regex.Matches(st, "\w+").Cast(Of Match)().Select(Function(x) x.Value).
             Where(Function(w) Tables.ContainsKey(w)).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
         ' SQL Server reads '' as 0 for a numeric column ("set nfe = ''", "where nfe = ''").
         st = Regex.Replace(st, "\b(\w+)(\s*(?:=|<>)\s*)\x01(\d+)\x01",
                            Function(x) If(lits(CInt(x.Groups(3).Value)) = "''" AndAlso
-                                          Regex.IsMatch(Decl(tabs, x.Groups(1).Value), "int|dec|num|float|real|bit", IC),
+                                          Regex.IsMatch(DeclOf(tabs, x.Groups(1).Value), "int|dec|num|float|real|bit", IC),
                                           x.Groups(1).Value & x.Groups(2).Value & "0", x.Value))
         Dim names = Regex.Matches(st, "@\w+").Cast(Of Match)().Select(Function(x) x.Value).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
         st = Regex.Replace(st, "\x01(\d+)\x01", Function(x) lits(CInt(x.Groups(1).Value)))
@@ -170,8 +189,9 @@ Public Class Engine
             Select Case verb
                 Case "insert"
                     res.Cmd = &HC3
-                    If res.Count > 0 Then
-                        cmd.CommandText = "select last_insert_rowid()"
+                    Dim target = Regex.Match(st, "^\s*insert\s+(?:into\s+)?\[?(\w+)", IC).Groups(1).Value
+                    If res.Count > 0 AndAlso Tables.ContainsKey(target) AndAlso Tables(target).ContainsValue("INTEGER") Then
+                        cmd.CommandText = "select last_insert_rowid()"  ' the identity column (INTEGER) is the rowid
                         cmd.Parameters.Clear()
                         scope = cmd.ExecuteScalar()
                     End If
@@ -190,7 +210,7 @@ Public Class Engine
         Dim c = r.Cols(i)
         If NetNames.Contains(decl) Then decl = ""
         If decl = "" AndAlso c.Name.ToLower().Contains("scope_identity") Then decl = "numeric(38,0)"
-        If decl = "" Then decl = Decl(tabs, c.Name)  ' "isnull(x,'') as x" keeps x's type
+        If decl = "" Then decl = DeclOf(tabs, c.Name)  ' "isnull(x,'') as x" keeps x's type
         If decl = "" Then
             Dim vals = r.Rows.Select(Function(x) x(i)).Where(Function(v) Not IsDBNull(v)).ToList()
             Dim v0 = vals.FirstOrDefault()
@@ -280,7 +300,7 @@ Public Class Engine
         Return v
     End Function
 
-    Private Shared Function Decl(tabs As List(Of String), col As String) As String
+    Private Shared Function DeclOf(tabs As List(Of String), col As String) As String
         Dim t = Tables
         For Each n In tabs
             Dim d As String = Nothing
@@ -317,7 +337,7 @@ Public Class Engine
         ElseIf m.Success Then
             r.ErrNum = 207 : r.ErrMsg = "Invalid column name '" & m.Groups(2).Value & "'."
         ElseIf msg.Contains("syntax error") Then
-            r.ErrNum = 102 : r.ErrMsg = "Incorrect syntax: " & msg
+            r.ErrNum = 102 : r.ErrMsg = Regex.Replace(msg, "^near ""(.*)"": syntax error$", "Incorrect syntax near '$1'.")
         ElseIf msg.Contains("constraint failed") Then
             r.ErrNum = 2627 : r.ErrMsg = "Violation of constraint: " & msg
         End If

@@ -1,0 +1,148 @@
+Imports System.Threading
+
+''' <summary>
+''' The host the program expects, as stubs/iniciar.sh lays it out: the install folder (here the
+''' test host's folder, upper-cased as the program does), the SQL Server and SEFAZ stand-ins, the
+''' test certificate, and one UI thread that runs the program's forms and answers its dialogs.
+''' </summary>
+Public Module Ambiente
+
+    Public Const PortaBanco As Integer = 14331
+    Public Const PortaSefaz As Integer = 18081
+
+    Public ReadOnly Property Pasta As String = Application.StartupPath.ToUpper()
+    Public ReadOnly Property Raiz As String = AcharRaiz()
+
+    ''' <summary>Texts of the message boxes shown so far.</summary>
+    Public ReadOnly Mensagens As New List(Of String)
+    ''' <summary>The button a message box gets (OK when it has one).</summary>
+    Public RespostaMsg As DialogResult = DialogResult.OK
+    ''' <summary>Answers any other modal form the program opens (Nothing: closed with Cancel).</summary>
+    Public AoAbrir As Action(Of Form)
+
+    Private ancora As Form
+    Private tratados As New HashSet(Of Form)
+    Private iniciado As Boolean
+
+    Public Sub Iniciar()
+        If iniciado Then Return
+        iniciado = True
+        Bash(". stubs/ambiente.sh && preparar_pasta ""$1"" && rm -f ""$1/BANCO/taltatix.db"" && pkill -f 'SqlServer.exe " & PortaBanco & "'; pkill -f 'Sefaz.exe " & PortaSefaz & "'; " &
+             "iniciar_banco ""$1"" " & PortaBanco & " stubs/dados.sql && iniciar_sefaz ""$1"" " & PortaSefaz, Pasta)
+        File.Copy(Path.Combine(Pasta, "TALTATIX.UDL"), Path.Combine(Path.GetDirectoryName(GetType(FrmPrincipal).Assembly.Location), "TALTATIX.UDL"), True)
+        For Each p In GetType(Global.NFETaltatix.My.MySettings).GetProperties().Where(Function(x) x.PropertyType Is GetType(String))
+            Global.NFETaltatix.My.MySettings.Default(p.Name) = "http://localhost:" & PortaSefaz & "/" & p.Name
+        Next
+        Dim pronto As New ManualResetEvent(False)
+        Dim t As New Thread(Sub()
+                                ancora = New Form With {.ShowInTaskbar = False}
+                                Dim h = ancora.Handle
+                                Dim relogio As New Timer With {.Interval = 100, .Enabled = True}
+                                AddHandler relogio.Tick, AddressOf Responder
+                                pronto.Set()
+                                Application.Run()
+                            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.IsBackground = True
+        t.Start()
+        pronto.WaitOne()
+        Ui(Sub() Principal.Show())
+    End Sub
+
+    ''' <summary>The main form's default instance, as the program reaches it.</summary>
+    Public ReadOnly Property Principal As FrmPrincipal
+        Get
+            Return Global.NFETaltatix.My.MyProject.Forms.FrmPrincipal
+        End Get
+    End Property
+
+    Public Sub Ui(acao As Action)
+        Iniciar()
+        ancora.Invoke(acao)
+    End Sub
+
+    Public Function Ui(Of T)(funcao As Func(Of T)) As T
+        Iniciar()
+        Return CType(ancora.Invoke(funcao), T)
+    End Function
+
+    ''' <summary>Calls a private member of the program, as its own events do.</summary>
+    Public Function Chamar(objeto As Object, nome As String, ParamArray args As Object()) As Object
+        Dim m = objeto.GetType().GetMethod(nome, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public)
+        Try
+            Return m.Invoke(objeto, args)
+        Catch ex As Reflection.TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    Public Function Tabela(sql As String) As DataTable
+        Iniciar()
+        Dim ds As New DataSet
+        Module1.Banco(sql, ds)
+        Return ds.Tables(0)
+    End Function
+
+    Public Function Valor(sql As String) As Object
+        Return Tabela(sql).Rows(0)(0)
+    End Function
+
+    Public Sub Executar(sql As String)
+        Iniciar()
+        Module1.abreConexao_executa(sql)
+    End Sub
+
+    ''' <summary>Waits, while the UI thread runs the program's timers, until the condition holds.</summary>
+    Public Function Esperar(condicao As Func(Of Boolean), Optional segundos As Integer = 60) As Boolean
+        Dim fim = Now.AddSeconds(segundos)
+        Do Until condicao()
+            If Now > fim Then Return False
+            Thread.Sleep(250)
+        Loop
+        Return True
+    End Function
+
+    Public Function UltimaMensagem() As String
+        SyncLock Mensagens
+            Return If(Mensagens.Count = 0, "", Mensagens(Mensagens.Count - 1))
+        End SyncLock
+    End Function
+
+    Public Function Arquivo(ParamArray partes As String()) As String
+        Return Path.Combine({Pasta}.Concat(partes).ToArray())
+    End Function
+
+    Private Sub Responder(sender As Object, e As EventArgs)
+        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+            If f Is ancora OrElse Not f.Modal OrElse tratados.Contains(f) Then Continue For
+            tratados.Add(f)
+            If f.GetType().Name = "MessageBoxForm" Then
+                Dim texto = String.Join(" ", f.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+                                        Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) CStr(c.GetValue(f))))
+                SyncLock Mensagens
+                    Mensagens.Add(texto)
+                End SyncLock
+                f.DialogResult = RespostaMsg
+            ElseIf AoAbrir IsNot Nothing Then
+                AoAbrir(f)
+            Else
+                f.DialogResult = DialogResult.Cancel
+            End If
+        Next
+    End Sub
+
+    Private Sub Bash(script As String, argumento As String)
+        Dim p = Process.Start(New ProcessStartInfo("bash", "-c """ & script.Replace("""", "\""") & """ -- """ & argumento & """") With {
+            .UseShellExecute = False, .WorkingDirectory = Raiz})
+        p.WaitForExit()
+        If p.ExitCode <> 0 Then Throw New Exception("ambiente: falhou " & script)
+    End Sub
+
+    Private Function AcharRaiz() As String
+        Dim d = Path.GetDirectoryName(GetType(Ambiente).Assembly.Location)
+        Do Until File.Exists(Path.Combine(d, "stubs", "ambiente.sh"))
+            d = Path.GetDirectoryName(d)
+        Loop
+        Return d
+    End Function
+End Module

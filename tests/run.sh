@@ -1,0 +1,10 @@
+#!/usr/bin/env bash
+# The test command: builds the program and the stand-ins, makes the test certificate, gives the
+# tests a display, and runs them (they start the stand-ins themselves, see Ambiente.vb).
+set -e
+cd "$(dirname "$0")/.."
+. stubs/ambiente.sh
+compilar
+preparar_certificado
+iniciar_tela
+dotnet test tests/NFETaltatix.Tests/NFETaltatix.Tests.vbproj -nologo "$@"
