@@ -90,6 +90,7 @@ preparar_pasta() {
 iniciar_banco() {
     local p="$1" porta="$2" dados="$3"
     mkdir -p "$p/BANCO"
+    pkill -f "[S]qlServer.exe $porta " || true
     mono "$STUBS/SqlServer/bin/SqlServer.exe" "$porta" "$p/BANCO/taltatix.db" "$RAIZ/src/schema.sql" $dados \
         > "$p/BANCO/sqlserver.log" 2>&1 &
     esperar "$p/BANCO/sqlserver.log" "listening" || return 1
@@ -100,6 +101,7 @@ iniciar_banco() {
 # NFETaltatix.exe.config points at it.
 iniciar_sefaz() {
     local p="$1" porta="$2"
+    pkill -f "[S]efaz.exe $porta " || true
     mono "$STUBS/Sefaz/bin/Sefaz.exe" "$porta" "$STUBS/Sefaz/notas" > "$p/sefaz.log" 2>&1 &
     esperar "$p/sefaz.log" "listening" || return 1
     sed -i -E "s#<value>https?://[^/]+/#<value>http://localhost:$porta/#" "$p/NFETaltatix.exe.config"

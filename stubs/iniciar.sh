@@ -11,8 +11,6 @@ PORTA_SEFAZ="${PORTA_SEFAZ:-18080}"
 compilar
 preparar_certificado
 preparar_pasta "$PASTA"
-pkill -f "SqlServer.exe $PORTA_BANCO" || true
-pkill -f "Sefaz.exe $PORTA_SEFAZ" || true
 iniciar_banco "$PASTA" "$PORTA_BANCO" "$STUBS/dados.sql"
 iniciar_sefaz "$PASTA" "$PORTA_SEFAZ"
 iniciar_tela

@@ -26,18 +26,17 @@ Public Module Ambiente
 
     Public Sub Iniciar()
         If iniciado Then Return
-        iniciado = True
-        Bash(". stubs/ambiente.sh && preparar_pasta ""$1"" && rm -f ""$1/BANCO/taltatix.db"" && pkill -f 'SqlServer.exe " & PortaBanco & "'; pkill -f 'Sefaz.exe " & PortaSefaz & "'; " &
+        Bash(". stubs/ambiente.sh && preparar_pasta ""$1"" && rm -f ""$1/BANCO/taltatix.db"" && " &
              "iniciar_banco ""$1"" " & PortaBanco & " stubs/dados.sql && iniciar_sefaz ""$1"" " & PortaSefaz, Pasta)
         File.Copy(Path.Combine(Pasta, "TALTATIX.UDL"), Path.Combine(Path.GetDirectoryName(GetType(FrmPrincipal).Assembly.Location), "TALTATIX.UDL"), True)
-        For Each p In GetType(Global.NFETaltatix.My.MySettings).GetProperties().Where(Function(x) x.PropertyType Is GetType(String))
+        For Each p In GetType(Global.NFETaltatix.My.MySettings).GetProperties(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.DeclaredOnly)
             Global.NFETaltatix.My.MySettings.Default(p.Name) = "http://localhost:" & PortaSefaz & "/" & p.Name
         Next
         Dim pronto As New ManualResetEvent(False)
         Dim t As New Thread(Sub()
                                 ancora = New Form With {.ShowInTaskbar = False}
                                 Dim h = ancora.Handle
-                                Dim relogio As New Timer With {.Interval = 100, .Enabled = True}
+                                Dim relogio As New System.Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
                                 AddHandler relogio.Tick, AddressOf Responder
                                 pronto.Set()
                                 Application.Run()
@@ -46,13 +45,14 @@ Public Module Ambiente
         t.IsBackground = True
         t.Start()
         pronto.WaitOne()
+        iniciado = True
         Ui(Sub() Principal.Show())
     End Sub
 
     ''' <summary>The main form's default instance, as the program reaches it.</summary>
     Public ReadOnly Property Principal As FrmPrincipal
         Get
-            Return Global.NFETaltatix.My.MyProject.Forms.FrmPrincipal
+            Return Ui(Function() Global.NFETaltatix.My.MyProject.Forms.FrmPrincipal)
         End Get
     End Property
 
