@@ -109,8 +109,10 @@ iniciar_sefaz() {
 
 iniciar_tela() {
     if [ -z "$DISPLAY" ]; then
-        Xvfb :77 -screen 0 1280x1024x24 >/dev/null 2>&1 &
-        export DISPLAY=:77
+        local n=77
+        while [ -e "/tmp/.X11-unix/X$n" ] || [ -e "/tmp/.X$n-lock" ]; do n=$((n + 1)); done
+        Xvfb ":$n" -screen 0 1280x1024x24 >/dev/null 2>&1 &
+        export DISPLAY=":$n"
         sleep 1
     fi
 }

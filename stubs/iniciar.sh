@@ -8,6 +8,7 @@ PASTA="${PASTA:-/TALTATIX}"
 PORTA_BANCO="${PORTA_BANCO:-14330}"
 PORTA_SEFAZ="${PORTA_SEFAZ:-18080}"
 
+trap 'kill $(jobs -p) 2>/dev/null' EXIT
 compilar
 preparar_certificado
 preparar_pasta "$PASTA"

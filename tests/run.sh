@@ -4,6 +4,7 @@
 set -e
 cd "$(dirname "$0")/.."
 . stubs/ambiente.sh
+trap 'kill $(jobs -p) 2>/dev/null; pkill -f "[S]qlServer.exe 14331 "; pkill -f "[S]efaz.exe 18081 "' EXIT
 compilar
 preparar_certificado
 iniciar_tela

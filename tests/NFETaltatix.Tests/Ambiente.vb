@@ -28,6 +28,7 @@ Public Module Ambiente
         If iniciado Then Return
         Bash(". stubs/ambiente.sh && preparar_pasta ""$1"" && rm -f ""$1/BANCO/taltatix.db"" && " &
              "iniciar_banco ""$1"" " & PortaBanco & " stubs/dados.sql && iniciar_sefaz ""$1"" " & PortaSefaz, Pasta)
+        Environment.CurrentDirectory = Pasta
         File.Copy(Path.Combine(Pasta, "TALTATIX.UDL"), Path.Combine(Path.GetDirectoryName(GetType(FrmPrincipal).Assembly.Location), "TALTATIX.UDL"), True)
         For Each p In GetType(Global.NFETaltatix.My.MySettings).GetProperties(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.DeclaredOnly)
             Global.NFETaltatix.My.MySettings.Default(p.Name) = "http://localhost:" & PortaSefaz & "/" & p.Name
@@ -110,6 +111,21 @@ Public Module Ambiente
 
     Public Function Arquivo(ParamArray partes As String()) As String
         Return Path.Combine({Pasta}.Concat(partes).ToArray())
+    End Function
+
+    ''' <summary>Clicks the button of a dialog that has this caption.</summary>
+    Public Sub Clicar(f As Form, texto As String)
+        Controles(f).OfType(Of Button).First(Function(b) b.Text = texto).PerformClick()
+    End Sub
+
+    Public Function Controles(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Controles(x)))
+    End Function
+
+    ''' <summary>The key and file of the demo note once the send timer has authorized it.</summary>
+    Public Function NotaAutorizada() As DataRow
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 1")) = "S", 90), String.Join(" | ", Mensagens))
+        Return Tabela("select chave, protocolo, nomearquivo, recibo from notafiscal where idnota = 1").Rows(0)
     End Function
 
     Private Sub Responder(sender As Object, e As EventArgs)

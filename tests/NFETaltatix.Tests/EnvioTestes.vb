@@ -1,0 +1,120 @@
+''' <summary>
+''' The jobs of the send timer (TimerEnvio_Tick): rows queued in the database, as the ERP queues
+''' them, are picked up by the running program.
+''' </summary>
+Public Class EnvioTestes
+
+    Private Const NS As String = "http://www.portalfiscal.inf.br/nfe"
+
+    Private Shared Function Evento(tpEvento As String, chave As String, detalhe As String) As String
+        Return "<envEvento xmlns=""" & NS & """ versao=""1.00""><idLote>1</idLote><evento versao=""1.00""><infEvento Id=""ID" & tpEvento & chave & "01"">" &
+            "<cOrgao>35</cOrgao><tpAmb>1</tpAmb><CNPJ>11222333000181</CNPJ><chNFe>" & chave & "</chNFe><dhEvento>" & Format(Now, "yyyy-MM-ddTHH:mm:ss") & "-03:00</dhEvento>" &
+            "<tpEvento>" & tpEvento & "</tpEvento><nSeqEvento>1</nSeqEvento><verEvento>1.00</verEvento><detEvento versao=""1.00"">" & detalhe & "</detEvento></infEvento></evento></envEvento>"
+    End Function
+
+    <Fact>
+    Public Sub J8_NotaNaFilaEAutorizada()
+        Dim nota = NotaAutorizada()
+        Dim chave = CStr(nota("chave"))
+        Assert.Equal(44, chave.Length)
+        Assert.Equal("000000001", chave.Substring(25, 9))
+        Assert.NotEqual("", CStr(nota("protocolo")))
+        Assert.Equal(1, CInt(Valor("select numnfe from notafiscal where idnota = 1")))
+        Assert.True(CInt(Valor("select numnfe from numnfe where serie = 1")) >= 2)
+        Assert.Equal(chave, CStr(Valor("select chavenfe from compra where idnotafiscal = 1")))
+        Assert.True(File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "NFE000001.JPG")))
+        Dim prot As New XmlDocument
+        prot.Load(Arquivo("NFE", "ENVIO", "ASSINA", "PROT-NFE000001.XML"))
+        Assert.Equal("nfeProc", prot.DocumentElement.Name)
+        Assert.Equal(chave, prot.GetElementsByTagName("chNFe")(0).InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub J8_NotaRejeitadaFicaNComMotivo()
+        Iniciar()
+        Dim demo = Text.RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(Raiz, "stubs", "dados.sql")), "<NFe .*</NFe>").Value
+        Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (20, 'NFE000020.XML', 1, '', '', 'X', '', 'N', '" & demo.Replace("<cUF>35</cUF>", "<cUF>41</cUF>") & "')")
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 20")) = "N"), String.Join(" | ", Mensagens))
+        Assert.Contains("Rejei", CStr(Valor("select informacoes from notafiscal where idnota = 20")))
+    End Sub
+
+    <Fact>
+    Public Sub J8_DuplicidadeVaiParaCorrecao()
+        Dim chave = CStr(NotaAutorizada()("chave"))
+        Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, situacao, recibo, cancelado, chave) values (3, 'NFE000003.XML', 1, 'Rejeicao: Duplicidade de NF-e', 'X', '', 'N', '" & chave & "')")
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 3")) = "S"), String.Join(" | ", Mensagens))
+        Assert.NotEqual("", CStr(Valor("select protocolo from notafiscal where idnota = 3")))
+    End Sub
+
+    <Fact>
+    Public Sub J9_CancelamentoAceitoDevolveEstoque()
+        Dim nota = NotaAutorizada()
+        Dim chave = CStr(nota("chave"))
+        Executar("insert into saida (nfe, baixa) values (1, 'S')")
+        Executar("update notafiscal set cancelado = 'S', XMLCancelamento = '" & Evento("110111", chave, "<descEvento>Cancelamento</descEvento><nProt>" & CStr(nota("protocolo")) & "</nProt><xJust>Cancelamento de teste da nota</xJust>") & "' where idnota = 1")
+        Assert.True(Esperar(Function() CStr(Valor("select isnull(cancelamentoenviado,'') from notafiscal where idnota = 1")) = "S"), String.Join(" | ", Mensagens))
+        Assert.StartsWith("ProtCanc:", CStr(Valor("select informacoes from notafiscal where idnota = 1")))
+        Assert.Contains("procEventoNFe", CStr(Valor("select XMLCancelamento from notafiscal where idnota = 1")))
+        Assert.True(Esperar(Function() CStr(Valor("select isnull(cancelado,'') from compra where numero = 500")) = "S"), String.Join(" | ", Mensagens))
+        Assert.Equal(55D, CDec(Valor("select estoque from produto where codigo = 100")))
+        Assert.Equal("S", CStr(Valor("select cancelado from entrada where idcompra = 500")))
+        Assert.Equal("N", CStr(Valor("select baixa from saida where nfe = 0")))
+        Assert.Equal(55D, CDec(Valor("select final from estoquedia where produto = 100")))
+
+        ' The same cancellation again is refused: the note goes back to cancelado N with the reason.
+        Executar("update notafiscal set cancelado = 'S', cancelamentoenviado = 'N', XMLCancelamento = '" & Evento("110111", chave, "<descEvento>Cancelamento</descEvento><nProt>" & CStr(nota("protocolo")) & "</nProt><xJust>Cancelamento de teste da nota</xJust>") & "' where idnota = 1")
+        Assert.True(Esperar(Function() CStr(Valor("select cancelado from notafiscal where idnota = 1")) = "N"), String.Join(" | ", Mensagens))
+        Assert.Contains("Rejei", CStr(Valor("select informacoes from notafiscal where idnota = 1")))
+    End Sub
+
+    <Fact>
+    Public Sub J10_CartaDeCorrecaoEnviada()
+        Dim chave = CStr(NotaAutorizada()("chave"))
+        File.WriteAllText(Arquivo("NFE", "CARTA", "CARTA1.XML"), Evento("110110", chave, "<descEvento>Carta de Correcao</descEvento><xCorrecao>Correcao do endereco do destinatario</xCorrecao><xCondUso>A Carta de Correcao e disciplinada pelo paragrafo 1o-A do art. 7o do Convenio S/N, de 15 de dezembro de 1970</xCondUso>"))
+        Executar("insert into NOTAFISCALCARTACORRECAO (idcarta, sequencia, nomearquivo, chavedeacesso, situacao) values (1, 1, 'CARTA1.XML', '" & chave & "', 'X')")
+        Executar("insert into NOTAFISCALCARTACORRECAO (idcarta, sequencia, nomearquivo, chavedeacesso, situacao) values (2, 2, 'FALTA.XML', '" & chave & "', 'X')")
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from NOTAFISCALCARTACORRECAO where idcarta = 1")) = "Enviada"), String.Join(" | ", Mensagens))
+        Assert.NotEqual("", CStr(Valor("select protocolo from NOTAFISCALCARTACORRECAO where idcarta = 1")))
+        Assert.True(File.Exists(Arquivo("NFE", "CARTA", "PROT-CARTA1.XML")))
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from NOTAFISCALCARTACORRECAO where idcarta = 2")).StartsWith("Arquivo não encontrado")))
+    End Sub
+
+    <Fact>
+    Public Sub J11_InutilizacaoHomologadaAjustaContador()
+        Iniciar()
+        File.WriteAllText(Arquivo("NFE", "INUTILIZACAO", "INUT1.XML"),
+            "<inutNFe xmlns=""" & NS & """ versao=""4.00""><infInut Id=""ID35" & Format(Now, "yy") & "1122233300018155002000000010000000020""><tpAmb>1</tpAmb><xServ>INUTILIZAR</xServ><cUF>35</cUF><ano>" & Format(Now, "yy") & "</ano>" &
+            "<CNPJ>11222333000181</CNPJ><mod>55</mod><serie>2</serie><nNFIni>10</nNFIni><nNFFin>20</nNFFin><xJust>Numeracao pulada por falha no sistema</xJust></infInut></inutNFe>")
+        Executar("insert into numnfe (serie, numnfe) values (2, 10)")
+        Executar("insert into notafiscalinutilizacao (idnota, nomearquivo, final) values (1, 'INUT1.XML', 20)")
+        Assert.True(Esperar(Function() CStr(Valor("select isnull(protocolo,'') from notafiscalinutilizacao where idnota = 1")) <> ""), String.Join(" | ", Mensagens))
+        Assert.Equal("Confirmada a Inutilização", CStr(Valor("select informacoes from notafiscalinutilizacao where idnota = 1")))
+        Assert.Equal(21, CInt(Valor("select numnfe from numnfe where serie = 2")))
+        Assert.True(File.Exists(Arquivo("NFE", "INUTILIZACAO", "PROT-INUT1.XML")))
+    End Sub
+
+    <Fact>
+    Public Sub J12_CodigosDeBarrasAuxiliares()
+        Iniciar()
+        Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, situacao, chave, pdf_fsda, codigobarraadicional) values (5, 'NFE000005.XML', 1, '', 'S', '35261211222333000181550010000000051000101305', 'N', '3512345678901234')")
+        Assert.True(Esperar(Function() File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "AUX3512345678901234.JPG")) AndAlso File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "NFE000005.JPG"))), String.Join(" | ", Mensagens))
+    End Sub
+
+    <Fact>
+    Public Sub J13_DownloadDeNotaRecebida()
+        Iniciar()
+        Dim chave = "35261245872136000120550010000045211703159422"
+        Executar("insert into downloadnfe (chave, situacao, nomefornecedor, operacao) values ('" & chave & "', 'X', 'DISTRIBUIDORA', 1)")
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from downloadnfe where chave = '" & chave & "'")) <> "X"), String.Join(" | ", Mensagens))
+        Dim r = Tabela("select situacao, protEventConfirmacao, xmlnfe, motivo from downloadnfe where chave = '" & chave & "'").Rows(0)
+        Assert.True(CStr(r("situacao")) = "S", CStr(r("motivo")))
+        Assert.NotEqual("", CStr(r("protEventConfirmacao")))
+        Assert.Contains(chave, CStr(r("xmlnfe")))
+        Assert.True(File.Exists(Arquivo("NFE", "ENTRADA", "DOWNLOADSNFE", "DISTRIBUIDORA-" & chave & ".xml")))
+
+        ' A key the national environment does not hold: nothing found (137), row N with the reason.
+        Executar("insert into downloadnfe (chave, situacao, nomefornecedor, operacao, protEventConfirmacao) values ('35261245872136000120550010000099991000000017', 'X', 'OUTRO', 1, '1')")
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from downloadnfe where nomefornecedor = 'OUTRO'")) = "N"))
+        Assert.Contains("Nenhum documento localizado", CStr(Valor("select motivo from downloadnfe where nomefornecedor = 'OUTRO'")))
+    End Sub
+End Class
