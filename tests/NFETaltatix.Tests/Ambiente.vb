@@ -15,8 +15,8 @@ Public Module Ambiente
 
     ''' <summary>Texts of the message boxes shown so far.</summary>
     Public ReadOnly Mensagens As New List(Of String)
-    ''' <summary>The button a message box gets (OK when it has one).</summary>
-    Public RespostaMsg As DialogResult = DialogResult.OK
+    ''' <summary>The answer a message box gets: never Yes, since Yes to "encerrar" ends the process.</summary>
+    Public RespostaMsg As DialogResult = DialogResult.No
     ''' <summary>Answers any other modal form the program opens (Nothing: closed with Cancel).</summary>
     Public AoAbrir As Action(Of Form)
 
@@ -26,7 +26,7 @@ Public Module Ambiente
 
     Public Sub Iniciar()
         If iniciado Then Return
-        Bash(". stubs/ambiente.sh && preparar_pasta ""$1"" && rm -f ""$1/BANCO/taltatix.db"" && " &
+        Bash(". stubs/ambiente.sh && rm -rf ""$1/NFE"" ""$1/BANCO"" && preparar_pasta ""$1"" && " &
              "iniciar_banco ""$1"" " & PortaBanco & " stubs/dados.sql && iniciar_sefaz ""$1"" " & PortaSefaz, Pasta)
         Environment.CurrentDirectory = Pasta
         File.Copy(Path.Combine(Pasta, "TALTATIX.UDL"), Path.Combine(Path.GetDirectoryName(GetType(FrmPrincipal).Assembly.Location), "TALTATIX.UDL"), True)
@@ -48,6 +48,7 @@ Public Module Ambiente
         pronto.WaitOne()
         iniciado = True
         Ui(Sub() Principal.Show())
+        NotaAutorizada()
     End Sub
 
     ''' <summary>The main form's default instance, as the program reaches it.</summary>
@@ -122,7 +123,7 @@ Public Module Ambiente
         Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Controles(x)))
     End Function
 
-    ''' <summary>The key and file of the demo note once the send timer has authorized it.</summary>
+    ''' <summary>The demo note (stubs/dados.sql), which the send timer authorizes at start.</summary>
     Public Function NotaAutorizada() As DataRow
         Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 1")) = "S", 90), String.Join(" | ", Mensagens))
         Return Tabela("select chave, protocolo, nomearquivo, recibo from notafiscal where idnota = 1").Rows(0)
@@ -140,7 +141,10 @@ Public Module Ambiente
                 End SyncLock
                 f.DialogResult = RespostaMsg
             ElseIf AoAbrir IsNot Nothing Then
-                AoAbrir(f)
+                ' Posted, not run here: Mono does not tick a timer again while its handler runs,
+                ' and the answer may open further dialogs.
+                Dim resposta = AoAbrir
+                ancora.BeginInvoke(Sub() resposta(f))
             Else
                 f.DialogResult = DialogResult.Cancel
             End If

@@ -105,8 +105,8 @@ Public Class EnvioTestes
         Iniciar()
         Dim chave = "35261245872136000120550010000045211703159422"
         Executar("insert into downloadnfe (chave, situacao, nomefornecedor, operacao) values ('" & chave & "', 'X', 'DISTRIBUIDORA', 1)")
-        Assert.True(Esperar(Function() CStr(Valor("select situacao from downloadnfe where chave = '" & chave & "'")) <> "X"), String.Join(" | ", Mensagens))
-        Dim r = Tabela("select situacao, protEventConfirmacao, xmlnfe, motivo from downloadnfe where chave = '" & chave & "'").Rows(0)
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from downloadnfe where nomefornecedor = 'DISTRIBUIDORA'")) <> "X"), String.Join(" | ", Mensagens))
+        Dim r = Tabela("select situacao, protEventConfirmacao, xmlnfe, motivo from downloadnfe where nomefornecedor = 'DISTRIBUIDORA'").Rows(0)
         Assert.True(CStr(r("situacao")) = "S", CStr(r("motivo")))
         Assert.NotEqual("", CStr(r("protEventConfirmacao")))
         Assert.Contains(chave, CStr(r("xmlnfe")))
