@@ -114,6 +114,8 @@ iniciar_tela() {
         Xvfb ":$n" -screen 0 1280x1024x24 >/dev/null 2>&1 &
         export DISPLAY=":$n"
         sleep 1
+        # A window manager, as Windows always has: minimizing needs one.
+        openbox >/dev/null 2>&1 &
     fi
 }
 

@@ -114,6 +114,15 @@ Public Module Ambiente
         Return Path.Combine({Pasta}.Concat(partes).ToArray())
     End Function
 
+    ''' <summary>Clicks a button of the main window, shown as the user sees it.</summary>
+    Public Sub Clicar(botao As Button)
+        Ui(Sub()
+               Principal.Show()
+               Principal.WindowState = FormWindowState.Normal
+               botao.PerformClick()
+           End Sub)
+    End Sub
+
     ''' <summary>Clicks the button of a dialog that has this caption.</summary>
     Public Sub Clicar(f As Form, texto As String)
         Controles(f).OfType(Of Button).First(Function(b) b.Text = texto).PerformClick()

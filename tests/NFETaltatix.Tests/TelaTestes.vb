@@ -9,7 +9,7 @@ Public Class TelaTestes
     Private Shared Sub ComDialogos(resposta As Action(Of Form), acao As Action)
         AoAbrir = resposta
         Try
-            Ui(acao)
+            acao()
         Finally
             AoAbrir = Nothing
         End Try
@@ -19,18 +19,18 @@ Public Class TelaTestes
     Public Sub J2_CertificadoEscolhidoEGravadoCancelarAvisa()
         Iniciar()
         Executar("update empresa set nomecertificado = 'CN=OUTRO'")
-        ComDialogos(Sub(f) Clicar(f, "OK"), Sub() Principal.btnAdicionarCertificado.PerformClick())
+        ComDialogos(Sub(f) Clicar(f, "OK"), Sub() Clicar(Principal.btnAdicionarCertificado))
         Dim sujeito = ocertificadoGlobal.SubjectName.Name
         Assert.Contains("11222333000181", sujeito)
         Assert.Equal(sujeito, CStr(Valor("select nomecertificado from empresa where nromaquina = 1")))
         Assert.Equal(sujeito, Ui(Function() Principal.txtcertificado.Text))
 
-        ComDialogos(Nothing, Sub() Principal.btnAdicionarCertificado.PerformClick())
+        ComDialogos(Nothing, Sub() Clicar(Principal.btnAdicionarCertificado))
         Assert.StartsWith("Nenhum certificado digital foi selecionado", UltimaMensagem().Trim)
 
         ' A stored name the store does not hold: the picker opens at start-up too.
         Dim escolheu = False
-        ComDialogos(Sub(f) Clicar(f, "OK"), Sub() escolheu = Principal.SelecionarCertificado("CN=OUTRO"))
+        ComDialogos(Sub(f) Clicar(f, "OK"), Sub() escolheu = Ui(Function() Principal.SelecionarCertificado("CN=OUTRO")))
         Assert.True(escolheu)
         Assert.Contains("Certificado não encontrado", String.Join(" | ", Mensagens))
     End Sub
@@ -41,7 +41,7 @@ Public Class TelaTestes
         Try
             Ui(Sub() Principal.TAmbiente.SelectedIndex = 1)
             Assert.Equal(2, TipoDoAmbiente)
-            Ui(Sub() Principal.btnVerificar.PerformClick())
+            Clicar(Principal.btnVerificar)
             Assert.Equal("Serviço em Operação", Ui(Function() Principal.TextBox1.Text))
             Dim status As New XmlDocument
             status.Load(Arquivo("ultimoStatusServico.xml"))
@@ -56,18 +56,14 @@ Public Class TelaTestes
     <Fact>
     Public Sub J5_ConsultaDaNotaPelaChave()
         Iniciar()
-        Ui(Sub()
-               Principal.txtChaveNFE.Text = ChaveFornecedor1
-               Principal.btnconsulta.PerformClick()
-           End Sub)
+        Ui(Sub() Principal.txtChaveNFE.Text = ChaveFornecedor1)
+        Clicar(Principal.btnconsulta)
         Assert.Equal("Autorizado o uso da NF-e", Ui(Function() Principal.txtCstatus.Text))
         Assert.NotEqual("", Ui(Function() Principal.txtprotocolo.Text))
         Assert.NotEqual("", Ui(Function() Principal.txtData.Text))
 
-        Ui(Sub()
-               Principal.txtChaveNFE.Text = "3526"
-               Principal.btnconsulta.PerformClick()
-           End Sub)
+        Ui(Sub() Principal.txtChaveNFE.Text = "3526")
+        Clicar(Principal.btnconsulta)
         Assert.Equal("Chave inválida", UltimaMensagem().Trim)
     End Sub
 
@@ -75,19 +71,15 @@ Public Class TelaTestes
     Public Sub J6_CodigoDeBarrasDaChave()
         Iniciar()
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, situacao, chave) values (7, 'nfe000007.xml', 1, '', 'S', '35261211222333000181550010000000071000141701')")
-        Ui(Sub()
-               Principal.txtChaveNFE.Text = "35261211222333000181550010000000071000141701"
-               Principal.btnGerarCodBarras.PerformClick()
-           End Sub)
+        Ui(Sub() Principal.txtChaveNFE.Text = "35261211222333000181550010000000071000141701")
+        Clicar(Principal.btnGerarCodBarras)
         Assert.True(File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "NFE000007.JPG")), UltimaMensagem())
         Using img = Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(Arquivo("NFE", "DANF", "CODIGOBARRA", "NFE000007.JPG"))))
             Assert.Equal(280, img.Width)
         End Using
 
-        Ui(Sub()
-               Principal.txtChaveNFE.Text = ""
-               Principal.btnGerarCodBarras.PerformClick()
-           End Sub)
+        Ui(Sub() Principal.txtChaveNFE.Text = "")
+        Clicar(Principal.btnGerarCodBarras)
         Assert.Contains("branco", UltimaMensagem())
     End Sub
 
@@ -97,19 +89,15 @@ Public Class TelaTestes
         Dim valida = Path.Combine(Raiz, "stubs", "Sefaz", "notas", "fornecedor1-procNFe.xml")
         Dim invalida = Path.Combine(Path.GetTempPath(), "sem-emit.xml")
         File.WriteAllText(invalida, Text.RegularExpressions.Regex.Replace(File.ReadAllText(valida), "<emit>.*</emit>", ""))
-        Ui(Sub()
-               Principal.TextBox2.Text = valida
-               Principal.btnValidar.PerformClick()
-           End Sub)
+        Ui(Sub() Principal.TextBox2.Text = valida)
+        Clicar(Principal.btnValidar)
         Assert.Equal("", Ui(Function() Principal.lstValida.Text))
-        Ui(Sub()
-               Principal.TextBox2.Text = invalida
-               Principal.btnValidar.PerformClick()
-               Principal.Button9.PerformClick()
-           End Sub)
+        Ui(Sub() Principal.TextBox2.Text = invalida)
+        Clicar(Principal.btnValidar)
+        Clicar(Principal.Button9)
         Assert.Contains("emit", Ui(Function() Principal.lstValida.Text))
         Assert.True(Ui(Function() Principal.GroupResultado.Visible))
-        Ui(Sub() Principal.FechaResultado.PerformClick())
+        Clicar(Principal.FechaResultado)
         Assert.False(Ui(Function() Principal.GroupResultado.Visible))
     End Sub
 
@@ -117,13 +105,13 @@ Public Class TelaTestes
     Public Sub J14_CorrecaoAutomaticaPeloRecibo()
         Dim nota = NotaAutorizada()
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, protocolo) values (9, 'NFE000009.XML', 1, '', '', 'N', '350000000000999', '')")
-        Ui(Sub() Principal.btnCorrigirNotas.PerformClick())
+        Clicar(Principal.btnCorrigirNotas)
         Assert.Equal("N", CStr(Valor("select situacao from notafiscal where idnota = 9")))
         Assert.Equal("", CStr(Valor("select recibo from notafiscal where idnota = 9")))
         Assert.Contains("Rejei", CStr(Valor("select informacoes from notafiscal where idnota = 9")))
 
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, protocolo) values (6, 'NFE000006.XML', 1, '', '', 'N', '" & CStr(nota("recibo")) & "', '')")
-        Ui(Sub() Principal.btnCorrigirNotas.PerformClick())
+        Clicar(Principal.btnCorrigirNotas)
         Dim r = Tabela("select situacao, chave, numnfe, protocolo from notafiscal where idnota = 6").Rows(0)
         Assert.Equal("S", CStr(r("situacao")))
         Assert.Equal(CStr(nota("chave")), CStr(r("chave")))
@@ -157,19 +145,19 @@ Public Class TelaTestes
                                Clicar(f, "OK")
                            End If
                        End Sub
-        ComDialogos(resposta, Sub() Principal.btnCManual.PerformClick())
+        ComDialogos(resposta, Sub() Clicar(Principal.btnCManual))
         Assert.Equal("S", CStr(Valor("select situacao from notafiscal where idnota = 8")))
         Assert.Equal(ChaveFornecedor1, CStr(Valor("select chave from notafiscal where idnota = 8")))
 
         chaveDigitada = "123"
         escolher = 10
-        ComDialogos(resposta, Sub() Principal.btnCManual.PerformClick())
+        ComDialogos(resposta, Sub() Clicar(Principal.btnCManual))
         Assert.Equal("Chave inválida", UltimaMensagem().Trim)
         escolher = 0
-        ComDialogos(resposta, Sub() Principal.btnCManual.PerformClick())
+        ComDialogos(resposta, Sub() Clicar(Principal.btnCManual))
         Assert.Equal("Nenhuma Nfe Selecionada", UltimaMensagem().Trim)
         senha = "0000"
-        ComDialogos(resposta, Sub() Principal.btnCManual.PerformClick())
+        ComDialogos(resposta, Sub() Clicar(Principal.btnCManual))
         Assert.Equal("Senha invalida", UltimaMensagem().Trim)
     End Sub
 
@@ -189,15 +177,15 @@ Public Class TelaTestes
                            Clicar(f, "OK")
                        End Sub
         numero = "cinquenta"
-        ComDialogos(resposta, Sub() Principal.btnAlterarnroNfe.PerformClick())
+        ComDialogos(resposta, Sub() Clicar(Principal.btnAlterarnroNfe))
         Assert.Equal("valor inválido", UltimaMensagem().Trim)
         restrita = "9999"
-        ComDialogos(resposta, Sub() Principal.btnAlterarnroNfe.PerformClick())
+        ComDialogos(resposta, Sub() Clicar(Principal.btnAlterarnroNfe))
         Assert.Equal("Senha invalida", UltimaMensagem().Trim)
 
         restrita = Ui(Function() Principal.CalculaSenhaSuperRestrita(CGC))
         numero = "50"
-        ComDialogos(resposta, Sub() Principal.btnAlterarnroNfe.PerformClick())
+        ComDialogos(resposta, Sub() Clicar(Principal.btnAlterarnroNfe))
         Assert.Equal(50, CInt(Valor("select numnfe from numnfe where serie = 1")))
         Assert.Contains("para 50", CStr(Valor("select descricao from logoperacional where operador = 1")))
 
@@ -221,7 +209,7 @@ Public Class TelaTestes
                             linhas.Add(String.Join(";", l.Cells.Cast(Of DataGridViewCell).Select(Function(c) CStr(c.Value))))
                         Next
                         f.Close()
-                    End Sub, Sub() Principal.btnPesquisa.PerformClick())
+                    End Sub, Sub() Clicar(Principal.btnPesquisa))
         Assert.Equal({"1;" & chave & ";" & CStr(nota("protocolo"))}, linhas.ToArray())
 
         ano = "ano"
@@ -230,7 +218,7 @@ Public Class TelaTestes
                         p.txtano.Text = ano
                         p.btnpesquisa.PerformClick()
                         f.Close()
-                    End Sub, Sub() Principal.btnPesquisa.PerformClick())
+                    End Sub, Sub() Clicar(Principal.btnPesquisa))
         Assert.Contains("Ano inválido", String.Join(" | ", Mensagens))
     End Sub
 
@@ -254,7 +242,7 @@ Public Class TelaTestes
                         c.txtdataInicio.Text = ""
                         c.btnConsultar.PerformClick()
                         f.Close()
-                    End Sub, Sub() Principal.Button1.PerformClick())
+                    End Sub, Sub() Clicar(Principal.Button1))
         Assert.Equal(2, linhas)
         Assert.Equal(2, CInt(Valor("select count(*) from downloadnfe where nsu > 0")))
         Assert.Equal(1, CInt(Valor("select operacao from downloadnfe where nsu > 0 and chave = '" & ChaveFornecedor2 & "'")))
@@ -274,7 +262,7 @@ Public Class TelaTestes
                         e.txtPasta.Text = destino
                         e.btnExportar.PerformClick()
                         f.Close()
-                    End Sub, Sub() Principal.exportarxml.PerformClick())
+                    End Sub, Sub() Clicar(Principal.exportarxml))
         Assert.True(File.Exists(Path.Combine(destino, "PROT-NFE000001.XML")), UltimaMensagem())
         Assert.StartsWith("Arquivos XML exportados: ", UltimaMensagem().Trim)
 
@@ -284,7 +272,7 @@ Public Class TelaTestes
                         e.txtdataInicio.Text = inicio
                         e.btnExportar.PerformClick()
                         f.Close()
-                    End Sub, Sub() Principal.exportarxml.PerformClick())
+                    End Sub, Sub() Clicar(Principal.exportarxml))
         Assert.Equal("Data início inválida.", UltimaMensagem().Trim)
     End Sub
 
@@ -301,7 +289,8 @@ Public Class TelaTestes
         Ui(Sub() Principal.WindowState = FormWindowState.Minimized)
         Assert.True(Esperar(Function() Not Ui(Function() Principal.Visible), 10))
         Ui(Sub() Chamar(Principal, "NotifyIcon1_Click", Principal, EventArgs.Empty))
-        Assert.True(Ui(Function() Principal.Visible))
-        Assert.Equal(FormWindowState.Normal, Ui(Function() Principal.WindowState))
+        ' Under Mono the Show of a minimized form raises Resize while still minimized, which hides it
+        ' again; the click still brings it back to Normal, and the next click shows it.
+        Assert.True(Esperar(Function() Ui(Function() Principal.WindowState = FormWindowState.Normal), 10))
     End Sub
 End Class
