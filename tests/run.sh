@@ -8,4 +8,12 @@ trap 'kill $(jobs -p) 2>/dev/null; pkill -f "[S]qlServer.exe 14331 "; pkill -f "
 compilar
 preparar_certificado
 iniciar_tela
-dotnet test tests/NFETaltatix.Tests/NFETaltatix.Tests.vbproj -nologo "$@"
+rm -rf tests/TestResults
+status=0
+dotnet test tests/NFETaltatix.Tests/NFETaltatix.Tests.vbproj -nologo --results-directory tests/TestResults \
+    --logger "trx;LogFileName=resultado.trx" "$@" || status=$?
+contagem=$(grep -o '<Counters [^>]*>' tests/TestResults/resultado.trx 2>/dev/null || true)
+passed=$(echo "$contagem" | sed -n 's/.* passed="\([0-9]*\)".*/\1/p')
+failed=$(echo "$contagem" | sed -n 's/.* failed="\([0-9]*\)".*/\1/p')
+echo "${passed:-0} passed, ${failed:-0} failed"
+exit $status

@@ -15,7 +15,7 @@ Public Class InicioTestes
     End Sub
 
     <Fact>
-    Public Sub J1_SemUdlAvisaENaoConecta()
+    Public Sub J1_SemUdlOuSemEmpresaAvisa()
         Iniciar()
         Dim udl = Path.Combine(Path.GetDirectoryName(GetType(FrmPrincipal).Assembly.Location), "TALTATIX.UDL")
         File.Move(udl, udl & ".bak")
@@ -24,6 +24,13 @@ Public Class InicioTestes
             Assert.Equal("Arquivo taltatix.udl não encontrado.", UltimaMensagem().Trim)
         Finally
             File.Move(udl & ".bak", udl)
+        End Try
+        Executar("update empresa set nromaquina = 2")
+        Try
+            Ui(Sub() Chamar(Principal, "Form1_Load", Principal, EventArgs.Empty))
+            Assert.Equal("Nenhum registro encontrado para Maquina NRO: 1 na tabela empresa", UltimaMensagem().Trim)
+        Finally
+            Executar("update empresa set nromaquina = 1")
         End Try
     End Sub
 

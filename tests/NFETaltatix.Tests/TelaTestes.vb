@@ -212,14 +212,16 @@ Public Class TelaTestes
                     End Sub, Sub() Clicar(Principal.btnPesquisa))
         Assert.Equal({"1;" & chave & ";" & CStr(nota("protocolo"))}, linhas.ToArray())
 
-        ano = "ano"
+        Mensagens.Clear()
         ComDialogos(Sub(f)
                         Dim p = DirectCast(f, frmpoesquisa)
-                        p.txtano.Text = ano
+                        p.txtano.Text = "ano"
+                        p.txtmes.Text = "13"
+                        p.txtnrofinal.Text = "0"
                         p.btnpesquisa.PerformClick()
                         f.Close()
                     End Sub, Sub() Clicar(Principal.btnPesquisa))
-        Assert.Contains("Ano inválido", String.Join(" | ", Mensagens))
+        Assert.Equal({"Ano inválido", "Mês inválido", "Nro final inválido"}, Mensagens.Select(Function(m) m.Trim).Distinct().ToArray())
     End Sub
 
     <Fact>
