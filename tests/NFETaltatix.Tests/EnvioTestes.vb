@@ -117,4 +117,19 @@ Public Class EnvioTestes
         Assert.True(Esperar(Function() CStr(Valor("select situacao from downloadnfe where nomefornecedor = 'OUTRO'")) = "N"))
         Assert.Contains("Nenhum documento localizado", CStr(Valor("select motivo from downloadnfe where nomefornecedor = 'OUTRO'")))
     End Sub
+
+    <Fact>
+    Public Sub J13_EmHomologacaoPelasReferenciasDoAmbienteNacional()
+        Iniciar()
+        Dim chave = "41261278301452000109550010000880121135724683"
+        Try
+            Ui(Sub() Principal.TAmbiente.SelectedIndex = 1)
+            Executar("insert into downloadnfe (chave, situacao, nomefornecedor, operacao) values ('" & chave & "', 'X', 'METALURGICA', 1)")
+            Assert.True(Esperar(Function() CStr(Valor("select situacao from downloadnfe where nomefornecedor = 'METALURGICA'")) <> "X"), String.Join(" | ", Mensagens))
+        Finally
+            Ui(Sub() Principal.TAmbiente.SelectedIndex = 0)
+        End Try
+        Assert.Equal("S", CStr(Valor("select situacao from downloadnfe where nomefornecedor = 'METALURGICA'")))
+        Assert.True(File.Exists(Arquivo("NFE", "ENTRADA", "DOWNLOADSNFE", "METALURGICA-" & chave & ".xml")))
+    End Sub
 End Class
