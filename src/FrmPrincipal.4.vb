@@ -238,7 +238,7 @@ Partial Public Class FrmPrincipal
                                         Return True
                                     End If
                                 Else
-                                    Dim motivo1 As String = docxml.GetElementsByTagName("xMotivo").Item(0).InnerText
+                                    Dim motivo1 As String = docxml.GetElementsByTagName("infEvento").Item(0).Item("xMotivo").InnerText
                                     NotifyIcon1.ShowBalloonTip(1000, "Carta de correção: NÃO ENVIADA ", motivo1, Windows.Forms.ToolTipIcon.Error)
                                     ' The reason is cut to 100 characters and single quotes are
                                     ' doubled before it goes into the SQL literal.

@@ -77,6 +77,12 @@ Public Class EnvioTestes
         Assert.NotEqual("", CStr(Valor("select protocolo from NOTAFISCALCARTACORRECAO where idcarta = 1")))
         Assert.True(File.Exists(Arquivo("NFE", "CARTA", "PROT-CARTA1.XML")))
         Assert.True(Esperar(Function() CStr(Valor("select situacao from NOTAFISCALCARTACORRECAO where idcarta = 2")).StartsWith("Arquivo não encontrado")))
+
+        ' A letter the authority refuses keeps its reason as the row's situacao.
+        File.WriteAllText(Arquivo("NFE", "CARTA", "CARTA3.XML"), Evento("110110", chave, "<descEvento>Carta de Correcao</descEvento><xCorrecao>Curta</xCorrecao><xCondUso>A Carta de Correcao e disciplinada pelo paragrafo 1o-A do art. 7o do Convenio S/N, de 15 de dezembro de 1970</xCondUso>").Replace("110110" & chave & "01", "110110" & chave & "02").Replace("<nSeqEvento>1</nSeqEvento>", "<nSeqEvento>2</nSeqEvento>"))
+        Executar("insert into NOTAFISCALCARTACORRECAO (idcarta, sequencia, nomearquivo, chavedeacesso, situacao) values (3, 3, 'CARTA3.XML', '" & chave & "', 'X')")
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from NOTAFISCALCARTACORRECAO where idcarta = 3")).StartsWith("Rejei")), String.Join(" | ", Mensagens))
+        Assert.Equal("", CStr(Valor("select isnull(protocolo,'') from NOTAFISCALCARTACORRECAO where idcarta = 3")))
     End Sub
 
     <Fact>
@@ -91,6 +97,17 @@ Public Class EnvioTestes
         Assert.Equal("Confirmada a Inutilização", CStr(Valor("select informacoes from notafiscalinutilizacao where idnota = 1")))
         Assert.Equal(21, CInt(Valor("select numnfe from numnfe where serie = 2")))
         Assert.True(File.Exists(Arquivo("NFE", "INUTILIZACAO", "PROT-INUT1.XML")))
+
+        ' The same range again is refused: the reason is stored and the counter stays.
+        File.Copy(Arquivo("NFE", "INUTILIZACAO", "INUT1.XML"), Arquivo("NFE", "INUTILIZACAO", "INUT2.XML"))
+        Dim repetida As New XmlDocument
+        repetida.Load(Arquivo("NFE", "INUTILIZACAO", "INUT2.XML"))
+        repetida.DocumentElement.RemoveChild(repetida.DocumentElement.LastChild)
+        repetida.Save(Arquivo("NFE", "INUTILIZACAO", "INUT2.XML"))
+        Executar("insert into notafiscalinutilizacao (idnota, nomearquivo, final) values (2, 'INUT2.XML', 20)")
+        Assert.True(Esperar(Function() CStr(Valor("select isnull(informacoes,'') from notafiscalinutilizacao where idnota = 2")) <> ""), String.Join(" | ", Mensagens))
+        Assert.Contains("Rejei", CStr(Valor("select informacoes from notafiscalinutilizacao where idnota = 2")))
+        Assert.Equal(21, CInt(Valor("select numnfe from numnfe where serie = 2")))
     End Sub
 
     <Fact>
