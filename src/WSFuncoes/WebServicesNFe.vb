@@ -26,12 +26,10 @@ Namespace WSFuncoes
         Private Const NamespaceNFe As String = "http://www.portalfiscal.inf.br/nfe"
         Private Const NamespaceWsdl As String = "http://www.portalfiscal.inf.br/nfe/wsdl/"
 
-        Private codigoUF As Integer
         Private certificado As X509Certificate2
         Public Property ambiente As WebService.amb
 
         Public Sub New(ByVal CodigoDoEstado As Integer, ByVal TipoDoAmbiente As Integer, ByVal certificadoDigital As X509Certificate2)
-            codigoUF = CodigoDoEstado
             ambiente = TipoDoAmbiente
             certificado = certificadoDigital
         End Sub

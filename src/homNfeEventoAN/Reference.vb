@@ -1,10 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.Web.Services
-Imports System.Web.Services.Protocols
-Imports System.Xml.Serialization
-
 Namespace homNfeEventoAN
 
     ''' <summary>
