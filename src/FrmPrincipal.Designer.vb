@@ -205,7 +205,7 @@ Partial Class FrmPrincipal
         '
         'lstValida
         '
-        Me.lstValida.Location = New System.Drawing.Point(-96, -128)
+        Me.lstValida.Location = New System.Drawing.Point(13, 19)
         Me.lstValida.Multiline = True
         Me.lstValida.Name = "lstValida"
         Me.lstValida.ScrollBars = System.Windows.Forms.ScrollBars.Both
