@@ -37,16 +37,19 @@ Public Class Barcode
     End Sub
 
     ''' <summary>
-    ''' Encodes dados and draws the bars on a white image of the given size.
+    ''' Encodes dados and draws the bars on a white image of the given height and (at least) width.
     ''' </summary>
     Public Function Encode(ByVal tipo As TYPE, ByVal dados As String, ByVal largura As Integer, ByVal altura As Integer) As Image
-        Dim modulos As String = Modulos128(Simbolos(tipo, dados))
-        Dim bmp As New Bitmap(largura, altura)
-        Dim escala As Single = CSng(largura) / modulos.Length
+        ' Whole pixels a module, at least one; the quiet zone (trimmed off here) gets only the pixels
+        ' left over, and a symbol wider than asked widens the image.
+        Dim modulos As String = Modulos128(Simbolos(tipo, dados)).Trim("0"c)
+        Dim escala As Integer = Math.Max(1, largura \ modulos.Length)
+        Dim bmp As New Bitmap(Math.Max(largura, modulos.Length * escala), altura)
+        Dim margem As Integer = (bmp.Width - modulos.Length * escala) \ 2
         Using g As Graphics = Graphics.FromImage(bmp)
             g.Clear(Color.White)
             For i As Integer = 0 To modulos.Length - 1
-                If modulos(i) = "1"c Then g.FillRectangle(Brushes.Black, i * escala, 0, escala, altura)
+                If modulos(i) = "1"c Then g.FillRectangle(Brushes.Black, margem + i * escala, 0, escala, altura)
             Next
         End Using
         imagem = bmp

@@ -75,7 +75,7 @@ Public Class TelaTestes
         Clicar(Principal.btnGerarCodBarras)
         Assert.True(File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "NFE000007.JPG")), UltimaMensagem())
         Using img = Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(Arquivo("NFE", "DANF", "CODIGOBARRA", "NFE000007.JPG"))))
-            Assert.Equal(280, img.Width)
+            Assert.Equal(40, img.Height)
         End Using
 
         Ui(Sub() Principal.txtChaveNFE.Text = "")
