@@ -74,6 +74,9 @@ Partial Public Class FrmPrincipal
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim Existe As Boolean
 
+        ' End skips disposing the form: the tray icon is taken down here, on this thread, or it stays
+        ' in the tray (and under Mono its finalizer blocks the exit).
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() NotifyIcon1.Dispose()
 
         ' The count includes this process, so more than one means another instance is already
         ' running.

@@ -97,12 +97,12 @@ iniciar_banco() {
     printf '[oledb]\r\n; Everything after this line is an OLE DB initstring\r\nProvider=SQLOLEDB.1;Persist Security Info=False;User ID=SA;Initial Catalog=taltatix;Data Source=localhost,%s\n' "$porta" > "$p/TALTATIX.UDL"
 }
 
-# The SEFAZ stand-in on localhost:$2, serving the suppliers' notes; every web service address in
-# NFETaltatix.exe.config points at it.
+# The SEFAZ stand-in on localhost:$2, serving the suppliers' notes and keeping its records beside
+# the database; every web service address in NFETaltatix.exe.config points at it.
 iniciar_sefaz() {
     local p="$1" porta="$2"
     pkill -f "[S]efaz.exe $porta " || true
-    mono "$STUBS/Sefaz/bin/Sefaz.exe" "$porta" "$STUBS/Sefaz/notas" > "$p/sefaz.log" 2>&1 &
+    mono "$STUBS/Sefaz/bin/Sefaz.exe" "$porta" "$STUBS/Sefaz/notas" "$p/BANCO/sefaz.xml" > "$p/sefaz.log" 2>&1 &
     esperar "$p/sefaz.log" "listening" || return 1
     sed -i -E "s#<value>https?://[^/]+/#<value>http://localhost:$porta/#" "$p/NFETaltatix.exe.config"
 }
@@ -116,6 +116,8 @@ iniciar_tela() {
         sleep 1
         # A window manager, as Windows always has: minimizing needs one.
         openbox >/dev/null 2>&1 &
+        # And a notification area, where the program's icon lives.
+        trayer --edge bottom --align right >/dev/null 2>&1 &
     fi
 }
 

@@ -16,4 +16,6 @@ iniciar_banco "$PASTA" "$PORTA_BANCO" "$STUBS/dados.sql"
 iniciar_sefaz "$PASTA" "$PORTA_SEFAZ"
 iniciar_tela
 cd "$PASTA"
-mono NFETaltatix.exe
+# Through a copy of the runtime named after the program, so that its process bears the program's name.
+cp -u "$(readlink -f "$(command -v mono)")" NFETaltatix
+./NFETaltatix NFETaltatix.exe

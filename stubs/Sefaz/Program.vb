@@ -4,10 +4,11 @@
 ' Serves HTTP on the loopback interface only and answers SOAP 1.2 (nfeDadosMsg / nfeResultMsg and the
 ' wrapped nfeDistDFeInteresse form) and SOAP 1.1 (wrapped and bare SoapHttpClientProtocol clients).
 ' Signatures are really checked (SignedXml), access keys are checked against the note's fields and
-' their check digit, and everything authorized, voided or registered is kept in memory for the run.
+' their check digit, and everything authorized, voided or registered is kept in memory and, when a
+' records file is given, written there whenever it changes and read back at the next start.
 ' The suppliers' notes offered by distribution are the nfeProc files of the folder given at start.
 '
-' Usage: Sefaz.exe <port> <folder-of-suppliers-notes>
+' Usage: Sefaz.exe <port> <folder-of-suppliers-notes> [<records-file>]
 Module Program
     Const NS As String = "http://www.portalfiscal.inf.br/nfe"
     Const SOAP12 As String = "http://www.w3.org/2003/05/soap-envelope"
@@ -51,14 +52,19 @@ Module Program
     ReadOnly Inbox As New List(Of Received)
     ' Sequence for protocol and receipt numbers; starting from the clock keeps numbers unique across runs.
     Dim Seq As Long = CLng((DateTime.UtcNow - New DateTime(2020, 1, 1)).TotalSeconds)
+    Dim Records As String = ""                                    ' the records file, "" when none was given
 
     Sub Main(args As String())
         Dim port As Integer
         If args.Length < 2 OrElse Not Integer.TryParse(args(0), port) Then
-            Console.Error.WriteLine("usage: Sefaz.exe <port> <folder-of-suppliers-notes>")
+            Console.Error.WriteLine("usage: Sefaz.exe <port> <folder-of-suppliers-notes> [<records-file>]")
             Environment.Exit(2)
         End If
         LoadInbox(args(1))
+        If args.Length > 2 Then
+            Records = args(2)
+            LoadRecords()
+        End If
         Dim listener As New HttpListener()
         listener.Prefixes.Add("http://localhost:" & port & "/")
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
@@ -174,11 +180,11 @@ Module Program
         SyncLock Gate
             Select Case m.LocalName
                 Case "consStatServ" : Return StatusServico(m)
-                Case "enviNFe" : Return Autorizacao(m)
+                Case "enviNFe" : Return Saved(Autorizacao(m))
                 Case "consReciNFe" : Return RetAutorizacao(m)
                 Case "consSitNFe" : Return Consulta(m)
-                Case "inutNFe" : Return Inutilizacao(m)
-                Case "envEvento" : Return RecepcaoEvento(m)
+                Case "inutNFe" : Return Saved(Inutilizacao(m))
+                Case "envEvento" : Return Saved(RecepcaoEvento(m))
                 Case Else : Return Distribuicao(m)
             End Select
         End SyncLock
@@ -462,6 +468,54 @@ Module Program
             Catch ex As Exception
                 Console.Error.WriteLine("skipping " & f & ": " & ex.Message)
             End Try
+        Next
+    End Sub
+
+    ' ---------------------------------------------------------------- records kept across starts
+
+    ''' <summary>Writes the notes, receipts, events and voided ranges to the records file; returns reply.</summary>
+    Function Saved(reply As String) As String
+        If Records = "" Then Return reply
+        Dim sb As New StringBuilder("<sefaz>")
+        For Each n In Notes.Values
+            sb.Append("<nota>" & E("chave", n.Chave) & E("nProt", n.NProt) & E("dhRecbto", n.DhRecbto) & E("digVal", n.DigVal) &
+                      E("tpAmb", n.TpAmb) & E("dest", n.Dest) & E("cancelada", If(n.Cancelled, "1", "0")) & "</nota>")
+        Next
+        For Each r In Receipts
+            sb.Append("<recibo>" & E("nRec", r.Key) & E("cUF", r.Value.CUF) & E("tpAmb", r.Value.TpAmb) &
+                      E("dhRecbto", r.Value.DhRecbto) & String.Concat(r.Value.Prots.Select(Function(p) E("prot", p))) & "</recibo>")
+        Next
+        For Each ev In Events
+            sb.Append(E("evento", ev))
+        Next
+        For Each v In Voided
+            sb.Append(E("inutilizada", String.Join("|", v)))
+        Next
+        File.WriteAllText(Records, sb.Append("</sefaz>").ToString(), New UTF8Encoding(False))
+        Return reply
+    End Function
+
+    Sub LoadRecords()
+        If Not File.Exists(Records) Then Return
+        Dim doc As New XmlDocument
+        doc.Load(Records)
+        For Each el In Kids(doc.DocumentElement, "nota")
+            Dim n As New Note With {.Chave = T(el, "chave"), .NProt = T(el, "nProt"), .DhRecbto = T(el, "dhRecbto"),
+                                    .DigVal = T(el, "digVal"), .TpAmb = T(el, "tpAmb"), .Dest = T(el, "dest"),
+                                    .Cancelled = T(el, "cancelada") = "1"}
+            Notes(n.Chave) = n
+            Numbers(Left(n.Chave, 2) & n.Chave.Substring(6, 28)) = n.Chave
+        Next
+        For Each el In Kids(doc.DocumentElement, "recibo")
+            Dim r As New Receipt With {.CUF = T(el, "cUF"), .TpAmb = T(el, "tpAmb"), .DhRecbto = T(el, "dhRecbto")}
+            r.Prots.AddRange(Kids(el, "prot").Select(Function(p) p.InnerText))
+            Receipts(T(el, "nRec")) = r
+        Next
+        For Each el In Kids(doc.DocumentElement, "evento")
+            Events.Add(el.InnerText)
+        Next
+        For Each el In Kids(doc.DocumentElement, "inutilizada")
+            Voided.Add(el.InnerText.Split("|"c))
         Next
     End Sub
 

@@ -47,6 +47,9 @@ Public Module Ambiente
         t.Start()
         pronto.WaitOne()
         iniciado = True
+        ' Under Mono a tray icon still docked when the test domain unloads is taken down by its
+        ' finalizer, which then waits forever on the UI thread: take it down on that thread first.
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Ui(Sub() Principal.NotifyIcon1.Dispose())
         Ui(Sub() Principal.Show())
         NotaAutorizada()
     End Sub
