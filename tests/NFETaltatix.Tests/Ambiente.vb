@@ -47,10 +47,11 @@ Public Module Ambiente
         t.Start()
         pronto.WaitOne()
         iniciado = True
-        ' Under Mono a tray icon still docked when the test domain unloads is taken down by its
-        ' finalizer, which then waits forever on the UI thread: take it down on that thread first.
-        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Ui(Sub() Principal.NotifyIcon1.Dispose())
         Ui(Sub() Principal.Show())
+        ' Under Mono a tray icon still docked when the test domain unloads is taken down by its
+        ' finalizer, which can wait forever for the X server: the icon goes with the display instead.
+        Dim icone = Ui(Function() Principal.NotifyIcon1)
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() GC.SuppressFinalize(icone)
         NotaAutorizada()
     End Sub
 

@@ -97,6 +97,8 @@ Public Class TelaTestes
         Clicar(Principal.Button9)
         Assert.Contains("emit", Ui(Function() Principal.lstValida.Text))
         Assert.True(Ui(Function() Principal.GroupResultado.Visible))
+        ' The list lies inside its group, where the errors can be read.
+        Assert.True(Ui(Function() Principal.GroupResultado.ClientRectangle.Contains(Principal.lstValida.Bounds)))
         Clicar(Principal.FechaResultado)
         Assert.False(Ui(Function() Principal.GroupResultado.Visible))
     End Sub
