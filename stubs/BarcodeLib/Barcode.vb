@@ -40,9 +40,9 @@ Public Class Barcode
     ''' Encodes dados and draws the bars on a white image of the given height and (at least) width.
     ''' </summary>
     Public Function Encode(ByVal tipo As TYPE, ByVal dados As String, ByVal largura As Integer, ByVal altura As Integer) As Image
-        ' Whole pixels a module, at least one; the quiet zone (trimmed off here) gets only the pixels
-        ' left over, and a symbol wider than asked widens the image.
-        Dim modulos As String = Modulos128(Simbolos(tipo, dados)).Trim("0"c)
+        ' Whole pixels a module, at least one; the quiet zone gets only the pixels left over, and a
+        ' symbol wider than asked widens the image.
+        Dim modulos As String = Modulos128(Simbolos(tipo, dados))
         Dim escala As Integer = Math.Max(1, largura \ modulos.Length)
         Dim bmp As New Bitmap(Math.Max(largura, modulos.Length * escala), altura)
         Dim margem As Integer = (bmp.Width - modulos.Length * escala) \ 2
@@ -91,16 +91,15 @@ Public Class Barcode
         Return valores
     End Function
 
-    ' One character per module: 1 for a bar, 0 for a space, with a quiet zone of 10 on each side.
+    ' One character per module: 1 for a bar, 0 for a space; the quiet zone is left to Encode.
     Private Shared Function Modulos128(ByVal valores As List(Of Integer)) As String
-        Dim sb As New Text.StringBuilder(New String("0"c, 10))
+        Dim sb As New Text.StringBuilder
         For Each v As Integer In valores
             Dim padrao As String = Padroes(v)
             For i As Integer = 0 To padrao.Length - 1
                 sb.Append(If(i Mod 2 = 0, "1"c, "0"c), CInt(padrao(i).ToString))
             Next
         Next
-        sb.Append("0"c, 10)
         Return sb.ToString
     End Function
 End Class

@@ -235,7 +235,7 @@ Module Program
             problem = KeyProblem(inf)
         End If
         If problem Is Nothing Then
-            Dim number = ch.Substring(0, 2) & ch.Substring(6, 28)
+            Dim number = NumberOf(ch)
             If Notes.ContainsKey(ch) Then
                 problem = {"204", "Rejeição: Duplicidade de NF-e [nProt:" & Notes(ch).NProt & "]"}
             ElseIf Numbers.ContainsKey(number) Then
@@ -249,7 +249,7 @@ Module Program
         Dim n As New Note With {.Chave = ch, .NProt = NewProt(tpAmb, ch.Substring(0, 2)), .DhRecbto = dh, .DigVal = dig,
                                 .TpAmb = tpAmb, .Dest = If(destEl Is Nothing, "", T(destEl, "CNPJ") & T(destEl, "CPF"))}
         Notes(ch) = n
-        Numbers(ch.Substring(0, 2) & ch.Substring(6, 28)) = ch
+        Numbers(NumberOf(ch)) = ch
         Return NoteProt(n)
     End Function
 
@@ -464,7 +464,7 @@ Module Program
                 Inbox.Add(r)
                 Notes(r.Chave) = New Note With {.Chave = r.Chave, .NProt = r.NProt, .DhRecbto = r.DhRecbto, .DigVal = r.DigVal,
                                                 .TpAmb = T(inf, "tpAmb"), .Dest = r.Dest}
-                Numbers(Left(r.Chave, 2) & r.Chave.Substring(6, 28)) = r.Chave
+                Numbers(NumberOf(r.Chave)) = r.Chave
             Catch ex As Exception
                 Console.Error.WriteLine("skipping " & f & ": " & ex.Message)
             End Try
@@ -504,7 +504,7 @@ Module Program
                                     .DigVal = T(el, "digVal"), .TpAmb = T(el, "tpAmb"), .Dest = T(el, "dest"),
                                     .Cancelled = T(el, "cancelada") = "1"}
             Notes(n.Chave) = n
-            Numbers(Left(n.Chave, 2) & n.Chave.Substring(6, 28)) = n.Chave
+            Numbers(NumberOf(n.Chave)) = n.Chave
         Next
         For Each el In Kids(doc.DocumentElement, "recibo")
             Dim r As New Receipt With {.CUF = T(el, "cUF"), .TpAmb = T(el, "tpAmb"), .DhRecbto = T(el, "dhRecbto")}
@@ -569,6 +569,11 @@ Module Program
             Return {"502", "Rejeição: Erro na Chave de Acesso - Campo Id não corresponde à concatenação dos campos correspondentes"}
         End If
         Return Nothing
+    End Function
+
+    ''' <summary>The key of Numbers for an access key: cUF, CNPJ, model, series and number.</summary>
+    Function NumberOf(ch As String) As String
+        Return ch.Substring(0, 2) & ch.Substring(6, 28)
     End Function
 
     ''' <summary>Modulus 11 check digit, weights 2..9 from the right; remainders 0 and 1 give 0.</summary>
