@@ -14,7 +14,7 @@ Public Module Ambiente
     Public ReadOnly Property Raiz As String = AcharRaiz()
 
     ''' <summary>Texts of the message boxes shown so far.</summary>
-    Public ReadOnly Mensagens As New List(Of String)
+    Private ReadOnly Mensagens As New List(Of String)
     ''' <summary>The answer a message box gets: never Yes, since Yes to "encerrar" ends the process.</summary>
     Public RespostaMsg As DialogResult = DialogResult.No
     ''' <summary>Answers any other modal form the program opens (Nothing: closed with Cancel).</summary>
@@ -108,6 +108,19 @@ Public Module Ambiente
         Return True
     End Function
 
+    ''' <summary>The texts shown so far, copied under the lock the UI thread adds them with.</summary>
+    Public Function MensagensAteAgora() As String()
+        SyncLock Mensagens
+            Return Mensagens.ToArray()
+        End SyncLock
+    End Function
+
+    Public Sub LimparMensagens()
+        SyncLock Mensagens
+            Mensagens.Clear()
+        End SyncLock
+    End Sub
+
     Public Function UltimaMensagem() As String
         SyncLock Mensagens
             Return If(Mensagens.Count = 0, "", Mensagens(Mensagens.Count - 1))
@@ -138,7 +151,9 @@ Public Module Ambiente
 
     ''' <summary>The demo note (stubs/dados.sql), which the send timer authorizes at start.</summary>
     Public Function NotaAutorizada() As DataRow
-        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 1")) = "S", 90), String.Join(" | ", Mensagens))
+        ' The protocol file is the last thing the send writes for an authorized note.
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 1")) = "S" AndAlso
+                                File.Exists(Arquivo("NFE", "ENVIO", "ASSINA", "PROT-NFE000001.XML")), 90), String.Join(" | ", MensagensAteAgora()))
         Return Tabela("select chave, protocolo, nomearquivo, recibo from notafiscal where idnota = 1").Rows(0)
     End Function
 

@@ -34,7 +34,7 @@ Public Class EnvioTestes
         Iniciar()
         Dim demo = Text.RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(Raiz, "stubs", "dados.sql")), "<NFe .*</NFe>").Value
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (20, 'NFE000020.XML', 1, '', '', 'X', '', 'N', '" & demo.Replace("<cUF>35</cUF>", "<cUF>41</cUF>") & "')")
-        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 20")) = "N"), String.Join(" | ", Mensagens))
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 20")) = "N"), String.Join(" | ", MensagensAteAgora()))
         Assert.Contains("Rejei", CStr(Valor("select informacoes from notafiscal where idnota = 20")))
     End Sub
 
@@ -42,7 +42,7 @@ Public Class EnvioTestes
     Public Sub J8_DuplicidadeVaiParaCorrecao()
         Dim chave = CStr(NotaAutorizada()("chave"))
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, situacao, recibo, cancelado, chave) values (3, 'NFE000003.XML', 1, 'Rejeicao: Duplicidade de NF-e', 'X', '', 'N', '" & chave & "')")
-        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 3")) = "S"), String.Join(" | ", Mensagens))
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 3")) = "S"), String.Join(" | ", MensagensAteAgora()))
         Assert.NotEqual("", CStr(Valor("select protocolo from notafiscal where idnota = 3")))
     End Sub
 
@@ -52,10 +52,12 @@ Public Class EnvioTestes
         Dim chave = CStr(nota("chave"))
         Executar("insert into saida (nfe, baixa) values (1, 'S')")
         Executar("update notafiscal set cancelado = 'S', XMLCancelamento = '" & Evento("110111", chave, "<descEvento>Cancelamento</descEvento><nProt>" & CStr(nota("protocolo")) & "</nProt><xJust>Cancelamento de teste da nota</xJust>") & "' where idnota = 1")
-        Assert.True(Esperar(Function() CStr(Valor("select isnull(cancelamentoenviado,'') from notafiscal where idnota = 1")) = "S"), String.Join(" | ", Mensagens))
+        Assert.True(Esperar(Function() CStr(Valor("select isnull(cancelamentoenviado,'') from notafiscal where idnota = 1")) = "S"), String.Join(" | ", MensagensAteAgora()))
         Assert.StartsWith("ProtCanc:", CStr(Valor("select informacoes from notafiscal where idnota = 1")))
+        ' Unlinking the sale from the note is the last thing the cancellation writes.
+        Assert.True(Esperar(Function() CInt(Valor("select count(*) from saida where nfe = 1")) = 0), String.Join(" | ", MensagensAteAgora()))
         Assert.Contains("procEventoNFe", CStr(Valor("select XMLCancelamento from notafiscal where idnota = 1")))
-        Assert.True(Esperar(Function() CStr(Valor("select isnull(cancelado,'') from compra where numero = 500")) = "S"), String.Join(" | ", Mensagens))
+        Assert.Equal("S", CStr(Valor("select cancelado from compra where numero = 500")))
         Assert.Equal(55D, CDec(Valor("select estoque from produto where codigo = 100")))
         Assert.Equal("S", CStr(Valor("select cancelado from entrada where idcompra = 500")))
         Assert.Equal("N", CStr(Valor("select baixa from saida where nfe = 0")))
@@ -63,7 +65,7 @@ Public Class EnvioTestes
 
         ' The same cancellation again is refused: the note goes back to cancelado N with the reason.
         Executar("update notafiscal set cancelado = 'S', cancelamentoenviado = 'N', XMLCancelamento = '" & Evento("110111", chave, "<descEvento>Cancelamento</descEvento><nProt>" & CStr(nota("protocolo")) & "</nProt><xJust>Cancelamento de teste da nota</xJust>") & "' where idnota = 1")
-        Assert.True(Esperar(Function() CStr(Valor("select cancelado from notafiscal where idnota = 1")) = "N"), String.Join(" | ", Mensagens))
+        Assert.True(Esperar(Function() CStr(Valor("select cancelado from notafiscal where idnota = 1")) = "N"), String.Join(" | ", MensagensAteAgora()))
         Assert.Contains("Rejei", CStr(Valor("select informacoes from notafiscal where idnota = 1")))
     End Sub
 
@@ -73,7 +75,7 @@ Public Class EnvioTestes
         File.WriteAllText(Arquivo("NFE", "CARTA", "CARTA1.XML"), Evento("110110", chave, "<descEvento>Carta de Correcao</descEvento><xCorrecao>Correcao do endereco do destinatario</xCorrecao><xCondUso>A Carta de Correcao e disciplinada pelo paragrafo 1o-A do art. 7o do Convenio S/N, de 15 de dezembro de 1970</xCondUso>"))
         Executar("insert into NOTAFISCALCARTACORRECAO (idcarta, sequencia, nomearquivo, chavedeacesso, situacao) values (1, 1, 'CARTA1.XML', '" & chave & "', 'X')")
         Executar("insert into NOTAFISCALCARTACORRECAO (idcarta, sequencia, nomearquivo, chavedeacesso, situacao) values (2, 2, 'FALTA.XML', '" & chave & "', 'X')")
-        Assert.True(Esperar(Function() CStr(Valor("select situacao from NOTAFISCALCARTACORRECAO where idcarta = 1")) = "Enviada"), String.Join(" | ", Mensagens))
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from NOTAFISCALCARTACORRECAO where idcarta = 1")) = "Enviada"), String.Join(" | ", MensagensAteAgora()))
         Assert.NotEqual("", CStr(Valor("select protocolo from NOTAFISCALCARTACORRECAO where idcarta = 1")))
         Assert.True(File.Exists(Arquivo("NFE", "CARTA", "PROT-CARTA1.XML")))
         Assert.True(Esperar(Function() CStr(Valor("select situacao from NOTAFISCALCARTACORRECAO where idcarta = 2")).StartsWith("Arquivo não encontrado")))
@@ -81,7 +83,7 @@ Public Class EnvioTestes
         ' A letter the authority refuses keeps its reason as the row's situacao.
         File.WriteAllText(Arquivo("NFE", "CARTA", "CARTA3.XML"), Evento("110110", chave, "<descEvento>Carta de Correcao</descEvento><xCorrecao>Curta</xCorrecao><xCondUso>A Carta de Correcao e disciplinada pelo paragrafo 1o-A do art. 7o do Convenio S/N, de 15 de dezembro de 1970</xCondUso>").Replace("110110" & chave & "01", "110110" & chave & "02").Replace("<nSeqEvento>1</nSeqEvento>", "<nSeqEvento>2</nSeqEvento>"))
         Executar("insert into NOTAFISCALCARTACORRECAO (idcarta, sequencia, nomearquivo, chavedeacesso, situacao) values (3, 3, 'CARTA3.XML', '" & chave & "', 'X')")
-        Assert.True(Esperar(Function() CStr(Valor("select situacao from NOTAFISCALCARTACORRECAO where idcarta = 3")).StartsWith("Rejei")), String.Join(" | ", Mensagens))
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from NOTAFISCALCARTACORRECAO where idcarta = 3")).StartsWith("Rejei")), String.Join(" | ", MensagensAteAgora()))
         Assert.Equal("", CStr(Valor("select isnull(protocolo,'') from NOTAFISCALCARTACORRECAO where idcarta = 3")))
     End Sub
 
@@ -93,10 +95,11 @@ Public Class EnvioTestes
             "<CNPJ>11222333000181</CNPJ><mod>55</mod><serie>2</serie><nNFIni>10</nNFIni><nNFFin>20</nNFFin><xJust>Numeracao pulada por falha no sistema</xJust></infInut></inutNFe>")
         Executar("insert into numnfe (serie, numnfe) values (2, 10)")
         Executar("insert into notafiscalinutilizacao (idnota, nomearquivo, final) values (1, 'INUT1.XML', 20)")
-        Assert.True(Esperar(Function() CStr(Valor("select isnull(protocolo,'') from notafiscalinutilizacao where idnota = 1")) <> ""), String.Join(" | ", Mensagens))
+        ' The protocol file is the last thing a confirmed range writes.
+        Assert.True(Esperar(Function() File.Exists(Arquivo("NFE", "INUTILIZACAO", "PROT-INUT1.XML"))), String.Join(" | ", MensagensAteAgora()))
+        Assert.NotEqual("", CStr(Valor("select isnull(protocolo,'') from notafiscalinutilizacao where idnota = 1")))
         Assert.Equal("Confirmada a Inutilização", CStr(Valor("select informacoes from notafiscalinutilizacao where idnota = 1")))
         Assert.Equal(21, CInt(Valor("select numnfe from numnfe where serie = 2")))
-        Assert.True(File.Exists(Arquivo("NFE", "INUTILIZACAO", "PROT-INUT1.XML")))
 
         ' The same range again is refused: the reason is stored and the counter stays.
         File.Copy(Arquivo("NFE", "INUTILIZACAO", "INUT1.XML"), Arquivo("NFE", "INUTILIZACAO", "INUT2.XML"))
@@ -105,7 +108,8 @@ Public Class EnvioTestes
         repetida.DocumentElement.RemoveChild(repetida.DocumentElement.LastChild)
         repetida.Save(Arquivo("NFE", "INUTILIZACAO", "INUT2.XML"))
         Executar("insert into notafiscalinutilizacao (idnota, nomearquivo, final) values (2, 'INUT2.XML', 20)")
-        Assert.True(Esperar(Function() CStr(Valor("select isnull(informacoes,'') from notafiscalinutilizacao where idnota = 2")) <> ""), String.Join(" | ", Mensagens))
+        ' 'Aguardando' is written before the answer is read, and the reason after it.
+        Assert.True(Esperar(Function() Not {"", "Aguardando"}.Contains(CStr(Valor("select isnull(informacoes,'') from notafiscalinutilizacao where idnota = 2")))), String.Join(" | ", MensagensAteAgora()))
         Assert.Contains("Rejei", CStr(Valor("select informacoes from notafiscalinutilizacao where idnota = 2")))
         Assert.Equal(21, CInt(Valor("select numnfe from numnfe where serie = 2")))
     End Sub
@@ -114,7 +118,7 @@ Public Class EnvioTestes
     Public Sub J12_CodigosDeBarrasAuxiliares()
         Iniciar()
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, situacao, chave, pdf_fsda, codigobarraadicional) values (5, 'NFE000005.XML', 1, '', 'S', '35261211222333000181550010000000051000101305', 'N', '3512345678901234')")
-        Assert.True(Esperar(Function() File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "AUX3512345678901234.JPG")) AndAlso File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "NFE000005.JPG"))), String.Join(" | ", Mensagens))
+        Assert.True(Esperar(Function() File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "AUX3512345678901234.JPG")) AndAlso File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "NFE000005.JPG"))), String.Join(" | ", MensagensAteAgora()))
     End Sub
 
     <Fact>
@@ -122,7 +126,7 @@ Public Class EnvioTestes
         Iniciar()
         Dim chave = "35261245872136000120550010000045211703159422"
         Executar("insert into downloadnfe (chave, situacao, nomefornecedor, operacao) values ('" & chave & "', 'X', 'DISTRIBUIDORA', 1)")
-        Assert.True(Esperar(Function() CStr(Valor("select situacao from downloadnfe where nomefornecedor = 'DISTRIBUIDORA'")) <> "X"), String.Join(" | ", Mensagens))
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from downloadnfe where nomefornecedor = 'DISTRIBUIDORA'")) <> "X"), String.Join(" | ", MensagensAteAgora()))
         Dim r = Tabela("select situacao, protEventConfirmacao, xmlnfe, motivo from downloadnfe where nomefornecedor = 'DISTRIBUIDORA'").Rows(0)
         Assert.True(CStr(r("situacao")) = "S", CStr(r("motivo")))
         Assert.NotEqual("", CStr(r("protEventConfirmacao")))
@@ -142,7 +146,7 @@ Public Class EnvioTestes
         Try
             Ui(Sub() Principal.TAmbiente.SelectedIndex = 1)
             Executar("insert into downloadnfe (chave, situacao, nomefornecedor, operacao) values ('" & chave & "', 'X', 'METALURGICA', 1)")
-            Assert.True(Esperar(Function() CStr(Valor("select situacao from downloadnfe where nomefornecedor = 'METALURGICA'")) <> "X"), String.Join(" | ", Mensagens))
+            Assert.True(Esperar(Function() CStr(Valor("select situacao from downloadnfe where nomefornecedor = 'METALURGICA'")) <> "X"), String.Join(" | ", MensagensAteAgora()))
         Finally
             Ui(Sub() Principal.TAmbiente.SelectedIndex = 0)
         End Try

@@ -4,7 +4,7 @@ Public Class InicioTestes
     Public Sub J1_InicioLeUdlEmpresaECertificado()
         Iniciar()
         Dim f = Principal
-        Assert.True(Ui(Function() f.TUF.Text) = "SP", String.Join(" | ", Mensagens))
+        Assert.True(Ui(Function() f.TUF.Text) = "SP", String.Join(" | ", MensagensAteAgora()))
         Assert.Equal(35, CodigoDoEstado)
         Assert.Equal("11222333000181", CGC)
         Assert.Contains("11222333000181", Ui(Function() f.txtcertificado.Text))

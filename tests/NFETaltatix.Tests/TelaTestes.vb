@@ -32,7 +32,7 @@ Public Class TelaTestes
         Dim escolheu = False
         ComDialogos(Sub(f) Clicar(f, "OK"), Sub() escolheu = Ui(Function() Principal.SelecionarCertificado("CN=OUTRO")))
         Assert.True(escolheu)
-        Assert.Contains("Certificado não encontrado", String.Join(" | ", Mensagens))
+        Assert.Contains("Certificado não encontrado", String.Join(" | ", MensagensAteAgora()))
     End Sub
 
     <Fact>
@@ -214,7 +214,7 @@ Public Class TelaTestes
                     End Sub, Sub() Clicar(Principal.btnPesquisa))
         Assert.Equal({"1;" & chave & ";" & CStr(nota("protocolo"))}, linhas.ToArray())
 
-        Mensagens.Clear()
+        LimparMensagens()
         ComDialogos(Sub(f)
                         Dim p = DirectCast(f, frmpoesquisa)
                         p.txtano.Text = "ano"
@@ -223,7 +223,7 @@ Public Class TelaTestes
                         p.btnpesquisa.PerformClick()
                         f.Close()
                     End Sub, Sub() Clicar(Principal.btnPesquisa))
-        Assert.Equal({"Ano inválido", "Mês inválido", "Nro final inválido"}, Mensagens.Select(Function(m) m.Trim).Distinct().ToArray())
+        Assert.Equal({"Ano inválido", "Mês inválido", "Nro final inválido"}, MensagensAteAgora().Select(Function(m) m.Trim).Distinct().ToArray())
     End Sub
 
     <Fact>
@@ -284,7 +284,7 @@ Public Class TelaTestes
     Public Sub J21_FecharMinimizarEIconeDaBandeja()
         Iniciar()
         Ui(Sub() Principal.Show())
-        Mensagens.Clear()
+        LimparMensagens()
         Ui(Sub() Principal.Close())
         Assert.True(Esperar(Function() Not Ui(Function() Principal.Visible), 10))
         Assert.StartsWith("Deseja encerrar o Programa de Envio da NFE?", UltimaMensagem().Trim)
