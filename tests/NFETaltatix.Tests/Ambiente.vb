@@ -131,13 +131,19 @@ Public Module Ambiente
         Return Path.Combine({Pasta}.Concat(partes).ToArray())
     End Function
 
-    ''' <summary>Clicks a button of the main window, shown as the user sees it.</summary>
+    ''' <summary>
+    ''' Clicks a button of the main window, shown as the user sees it. While a message box of the send
+    ''' timer is open (e.g. "Sistema DANFTaltatix está fechado" after a note is authorized) the window
+    ''' is disabled and a click does nothing, so the click waits until the box is answered.
+    ''' </summary>
     Public Sub Clicar(botao As Button)
-        Ui(Sub()
-               Principal.Show()
-               Principal.WindowState = FormWindowState.Normal
-               botao.PerformClick()
-           End Sub)
+        Assert.True(Esperar(Function() Ui(Function()
+                                              Principal.Show()
+                                              Principal.WindowState = FormWindowState.Normal
+                                              If Not botao.CanSelect Then Return False
+                                              botao.PerformClick()
+                                              Return True
+                                          End Function)), "Botão " & botao.Name & " não pôde ser clicado")
     End Sub
 
     ''' <summary>Clicks the button of a dialog that has this caption.</summary>
