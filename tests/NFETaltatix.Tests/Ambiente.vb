@@ -48,10 +48,6 @@ Public Module Ambiente
         pronto.WaitOne()
         iniciado = True
         Ui(Sub() Principal.Show())
-        ' Under Mono a tray icon still docked when the test domain unloads is taken down by its
-        ' finalizer, which can wait forever for the X server: the icon goes with the display instead.
-        Dim icone = Ui(Function() Principal.NotifyIcon1)
-        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() GC.SuppressFinalize(icone)
         NotaAutorizada()
     End Sub
 
