@@ -68,6 +68,8 @@ Public Class DownloadNFE
         Dim regex As New System.Text.RegularExpressions.Regex("[^\w\s\.@-]")
 
         Dim maxNsu As Integer = consultaMaxNsu()
+        ' Without the last stored NSU the query would start over and store every document again.
+        If maxNsu < 0 Then Exit Sub
         Try
 consultanfe:
             ' The last stored NSU is sent as 15 zero-padded digits, so 42 becomes
@@ -97,8 +99,10 @@ Analisa:
                 Dim doczipDoc As New Xml.XmlDocument
 
                 If resultadoTreatXML.GetElementsByTagName("docZip").Count > 0 Then
-                    mCommand.Connection = New SqlConnection(getStrCNX())
-                    mCommand.Connection.Open()
+                    If mCommand.Connection Is Nothing OrElse mCommand.Connection.State <> ConnectionState.Open Then
+                        mCommand.Connection = New SqlConnection(getStrCNX())
+                        mCommand.Connection.Open()
+                    End If
 
                     For intDocZip As Integer = 0 To resultadoTreatXML.GetElementsByTagName("docZip").Count - 1
                         Dim notasafsFile As New Xml.XmlDocument
@@ -182,6 +186,8 @@ Analisa:
             End If
         Catch ex As Exception
             MsgBox("Erro ao realizar consulta download." & ex.Message)
+        Finally
+            If mCommand.Connection IsNot Nothing Then mCommand.Connection.Close()
         End Try
 
     End Sub
@@ -197,9 +203,9 @@ Analisa:
             mCommand.CommandText = "select isnull(max(isnull(nsu,0)),0) from downloadnfe"
             Return mCommand.ExecuteScalar()
         Catch ex As Exception
-            ' After the message the function returns the Integer default 0, so the query restarts
-            ' from NSU 0.
+            ' After the message the function returns -1, and the caller does not query.
             MsgBox("Não foi possível obter ultimo numero NSU para consulta.")
+            Return -1
         Finally
             mCommand.Connection.Close()
         End Try

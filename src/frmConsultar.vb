@@ -139,7 +139,8 @@ Public Class frmConsultar
             Next
 
         Catch ex As Exception
-            MsgBox("Não foi possivel carregar DownloadNFE.")
+            dgvConsulta.Rows.Clear()
+            MsgBox("Não foi possivel carregar DownloadNFE. Detalhes: " & ex.Message)
         Finally
             cmd.Connection.Close()
         End Try

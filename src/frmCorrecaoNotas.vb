@@ -18,7 +18,7 @@ Public Class frmCorrecaoNotas
       chave = InputBox("Digite a chave  da Nfe", "Chave Nfe", "")
       ' Cancelling the InputBox returns an empty string, which fails this length check.
       If chave.Trim.Length = "44" Then
-        correcao(idnota, chave)
+        correcao(idnota, chave.Trim)
       Else
         MsgBox("Chave inválida")
       End If
@@ -121,6 +121,8 @@ Public Class frmCorrecaoNotas
   End Sub
 
   Private Sub dgvnfe_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvnfe.CellClick
+    ' A click on a row header has no column.
+    If e.ColumnIndex < 0 Then Exit Sub
     Dim col As DataGridViewColumn = dgvnfe.Columns(e.ColumnIndex)
     If TypeOf col Is DataGridViewCheckBoxColumn Then
       Dim row As DataGridViewRow

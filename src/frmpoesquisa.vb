@@ -118,11 +118,11 @@ Public Class frmpoesquisa
     End Sub
 
     Private Sub txtnrofinal_LostFocus(sender As Object, e As EventArgs) Handles txtnrofinal.LostFocus
-        ' The end number must stay above the start, so it is reset to 2, matching the load
-        ' default.
+        ' The end number must stay above the start, so it is reset to the start plus 1 (2 with the
+        ' load default).
         If Not IsNumeric(txtnrofinal.Text) OrElse CInt(txtnrofinal.Text) <= CInt(txtnroinicial.Text) Then
             MsgBox("Numero NFe final inválido")
-            txtnrofinal.Text = "2"
+            txtnrofinal.Text = CStr(Val(txtnroinicial.Text) + 1)
 
         End If
     End Sub
