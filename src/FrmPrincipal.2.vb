@@ -31,7 +31,7 @@ Partial Public Class FrmPrincipal
         Dim dvNfe As Integer
         '##############################
         'Valida a regra da expressao regular antes de importar para o xml
-        Dim expressaoReg As New Regex("/[^a-z0-9-\s]/gi")
+        Dim expressaoReg As New Regex("[^a-z0-9-\s]", RegexOptions.IgnoreCase)
         Dim retorno As String
         Dim tpAmb As Short
         Dim nomeArquivo As String
@@ -84,8 +84,8 @@ Partial Public Class FrmPrincipal
                 '''CONTINUA COM A TRANSMISSÃO
                 If dsNfe.Tables(0).Rows.Count > 0 Then
                     Try
-                        ' An empty xml1 is not signed here; the row is flagged so the note is
-                        ' generated again.
+                        ' An empty xml1 is not signed here; the row leaves the queue flagged so the
+                        ' note is generated again.
                         If retorno.Trim.Length > 0 Then
                             ' The old file is removed before the updated XML is saved under the
                             ' same name.
@@ -133,12 +133,14 @@ Partial Public Class FrmPrincipal
                             xmlDoc.Save(Application.StartupPath.ToUpper + "\NFE\ENVIO\" + nomeArquivo)
 
                         Else
-                            abreConexao_executa("Update notafiscal set INFORMACOES='Gerar Novamente Nfe' where idnota=" + CStr(idnota))
+                            abreConexao_executa("Update notafiscal set situacao='N', recibo='', INFORMACOES='Gerar Novamente Nfe' where idnota=" + CStr(idnota))
+                            Return False
                         End If
                     Catch ex As Exception
                         ' The error text is cut to 200 characters and apostrophes are doubled for
-                        ' the SQL literal.
+                        ' the SQL literal. The row leaves the queue, and nothing is signed or sent.
                         Call Module1.abreConexao_executa("update notafiscal set situacao='N', recibo='', informacoes='" & Mid("Erro ao realizar leitura/gravação do arquivo. .Detalhes erro:" + expressaoReg.Replace(ex.Message, ""), 1, 200).Replace("'", "''") + "' where idnota= " + CStr(idnota))
+                        Return False
                     End Try
 
 
@@ -164,7 +166,12 @@ Partial Public Class FrmPrincipal
 
                             ws.ambiente = TipoDoAmbiente
                             xmlDoc = ws.Autorizacao(xmlDoc)
-                            xmlDoc.Save(Application.StartupPath.ToUpper() + "\NFE\ENVIO\PROTOCOLO\Recibo-" + nomeArquivo)
+                            ' The batch is already sent: a reply that cannot be saved is still read.
+                            Try
+                                xmlDoc.Save(Application.StartupPath.ToUpper() + "\NFE\ENVIO\PROTOCOLO\Recibo-" + nomeArquivo)
+                            Catch exSalvar As Exception
+                                MsgBox("Não foi possivel gravar o recibo do lote. Detalhes: " + exSalvar.Message)
+                            End Try
 
                             ' 103 (batch received) and 105 (batch in processing) both carry a
                             ' receipt in infRec. Any other cStat means the batch itself was
@@ -330,7 +337,8 @@ Partial Public Class FrmPrincipal
                                         End If
                                     Catch ex As Exception
                                         MsgBox("Erro ao consultar Nfe. Detalhes " + ex.Message)
-                                        If Module1.abreConexao_executa("update notafiscal set situacao='N' where idnota=" + CStr(idnota)) = False Then
+                                        ' With a protocol the note is authorized, so the row is not reset to 'N'.
+                                        If protocolo.Length = 0 AndAlso Module1.abreConexao_executa("update notafiscal set situacao='N' where idnota=" + CStr(idnota)) = False Then
                                             MsgBox("Erro ao atualizar registro Nfe.")
                                         End If
                                     End Try
@@ -344,8 +352,11 @@ Partial Public Class FrmPrincipal
                                 NotifyIcon1.ShowBalloonTip(1000, "Nota Fiscal Eletrônica - Envio: Erro", Mid(xmlDoc.GetElementsByTagName("xMotivo").Item(0).InnerText, 1, 200), ToolTipIcon.Error)
                             End If
                             ' After polling, xmlDoc holds the last consReciNFe response, so this
-                            ' shows its top-level reason.
-                            txtCstatus.Text = Mid(xmlDoc.GetElementsByTagName("xMotivo").Item(0).InnerText, 1, 200)
+                            ' shows its top-level reason. When the query failed it still holds the
+                            ' request, which has none.
+                            If xmlDoc.GetElementsByTagName("xMotivo").Count > 0 Then
+                                txtCstatus.Text = Mid(xmlDoc.GetElementsByTagName("xMotivo").Item(0).InnerText, 1, 200)
+                            End If
 
                         Catch ex1 As Exception
                             MsgBox("Erro na funcao EnvioNFE. Detalhes: " + ex1.Message)
@@ -421,7 +432,12 @@ Partial Public Class FrmPrincipal
                     xmlDoc2.Load(arquivo)
                     ws.ambiente = TipoDoAmbiente
                     xmlDoc2 = ws.Inutilizacao(xmlDoc2)
-                    xmlDoc2.Save(Application.StartupPath.ToUpper() + "\NFE\INUTILIZACAO\RETORNO\RET-inut-" + nomeArquivo)
+                    ' The range is already sent: a reply that cannot be saved is still read.
+                    Try
+                        xmlDoc2.Save(Application.StartupPath.ToUpper() + "\NFE\INUTILIZACAO\RETORNO\RET-inut-" + nomeArquivo)
+                    Catch exSalvar As Exception
+                        MsgBox("Não foi possivel gravar o retorno da inutilização. Detalhes: " + exSalvar.Message)
+                    End Try
 
                     ' 'Aguardando' is written once a response exists. If the confirmation update
                     ' below fails, the row keeps this text and is not picked up again.
@@ -450,6 +466,9 @@ Partial Public Class FrmPrincipal
                                     MsgBox("Inutilização realizada, porém ocorreu um erro ao atualizar numnfe no banco de dados", MsgBoxStyle.Exclamation)
                                     Return True
                                 End If
+                            Else
+                                MsgBox("Inutilização realizada, porém ocorreu um erro ao gravar o protocolo " + protocolo + " no banco de dados", MsgBoxStyle.Exclamation)
+                                Return True
                             End If
 
                         Else 'se o xml retornado não tiver cStat=102

@@ -89,7 +89,7 @@ Partial Public Class FrmPrincipal
     ''' <summary>
     ''' Sends the first pending cancellation, records the protocol and reverses the stock of the
     ''' linked purchase. A signing failure, a rejection or an uncaught error sets cancelado back to
-    ''' 'N'.
+    ''' 'N'; a reply that cannot be saved is still read.
     ''' </summary>
     Private Function cancelarNFE() As Boolean
         'Solicita o cancelamento da NFe para a SEFAZ'
@@ -120,11 +120,16 @@ Partial Public Class FrmPrincipal
                     docEvento.LoadXml(XMLCancelamento)
                     ws.ambiente = TipoDoAmbiente
                     ' The response is saved before its status is checked, so rejections are kept
-                    ' on disk too. If the file name leaves the folder, the save throws after the
-                    ' event was already sent, and the handler sets cancelado to 'N'.
+                    ' on disk too. The event is already sent, so if the save fails (a missing
+                    ' folder, or a file name that leaves it) the error is shown and the response
+                    ' is still read.
                     docProt = ws.RecepcaoEvento(docEvento)
                     'Salva arquivo
-                    docProt.Save(CaminhoDentroDaPasta(Application.StartupPath.ToUpper & "\NFE\CANCELAMENTO\RETORNO\", "RET-CANC-" & arquivo))
+                    Try
+                        docProt.Save(CaminhoDentroDaPasta(Application.StartupPath.ToUpper & "\NFE\CANCELAMENTO\RETORNO\", "RET-CANC-" & arquivo))
+                    Catch exSalvar As Exception
+                        MsgBox("Não foi possivel gravar o retorno do cancelamento. Detalhes: " & exSalvar.Message)
+                    End Try
                     ' The first cStat in the response is the batch status. The event's own status
                     ' is read from infEvento, where 135 and 155 are both treated as accepted.
                     If docProt.GetElementsByTagName("cStat").Item(0).InnerText = "128" Then
@@ -342,7 +347,7 @@ Partial Public Class FrmPrincipal
                         xmlProconsulta = "<nfeDistDFeInteresse xmlns=""http://www.portalfiscal.inf.br/nfe/wsdl/NFeDistribuicaoDFe"">" _
                                             & "<nfeDadosMsg>" _
                                             & "<distDFeInt versao = ""1.01"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" _
-                                            & "<tpAmb>1</tpAmb>" _
+                                            & "<tpAmb>" & TipoDoAmbiente & "</tpAmb>" _
                                             & "<cUFAutor>" & CodigoDoEstado & "</cUFAutor>" _
                                             & "<CNPJ>" & CGC & "</CNPJ>" _
                                             & "<consChNFe>" _
@@ -388,14 +393,16 @@ Partial Public Class FrmPrincipal
 
                                 ' The supplier name is part of the file name. A name that leaves
                                 ' the folder or holds invalid characters throws, and the handler
-                                ' marks the row 'N'.
-                                xmlprocFinal.Save(CaminhoDentroDaPasta(Application.StartupPath.ToUpper & "\NFE\ENTRADA\DOWNLOADSNFE\", nomefornecedor & "-" & chaveNfe & ".xml"))
+                                ' marks the row 'N'. The row's arquivo is this file.
+                                Dim arquivo As String = CaminhoDentroDaPasta(Application.StartupPath.ToUpper & "\NFE\ENTRADA\DOWNLOADSNFE\", nomefornecedor & "-" & chaveNfe & ".xml")
+                                xmlprocFinal.Save(arquivo)
 
                                 xmlStringNfe = XMLARRAYCONVERTIDO
 
                                 ' Apostrophes are removed from xmlnfe rather than doubled, so the
                                 ' stored XML can differ from the saved file.
-                                .CommandText = "update downloadnfe set situacao='S', arquivo= 'C:\taltatix\NFE\ENTRADA\DOWNLOADSNFE\" & chaveNfe.Replace("'", "''") & ".xml', motivo='downlod concluido com sucesso', xmlnfe='" & xmlStringNfe.Replace("'", "") & "' where iddownloadnfe= " & idDownload
+                                .CommandText = "update downloadnfe set situacao='S', arquivo= @arquivo, motivo='downlod concluido com sucesso', xmlnfe='" & xmlStringNfe.Replace("'", "") & "' where iddownloadnfe= " & idDownload
+                                .Parameters.AddWithValue("@arquivo", arquivo)
                                 If .ExecuteNonQuery > 0 Then
 
                                     NotifyIcon1.ShowBalloonTip(1000, "Download XML", "Download concluido com sucesso", ToolTipIcon.Info)
@@ -433,9 +440,13 @@ Partial Public Class FrmPrincipal
             End With
         Catch ex As Exception
             MsgBox("Erro ao executar Operacao. Detalhes: " & ex.Message)
-            ' idDownload is still 0 if the failure came before a row was read.
-            cmdNfe.CommandText = "update downloadnfe set situacao='N', motivo='" & ex.Message.Replace("'", "''") & "' where iddownloadnfe =  " & idDownload
-            cmdNfe.ExecuteNonQuery()
+            ' idDownload is still 0 if the failure came before a row was read. A reader left open
+            ' is closed first, and with no open connection the row is left as it is.
+            If dr IsNot Nothing AndAlso Not dr.IsClosed Then dr.Close()
+            If cmdNfe.Connection IsNot Nothing AndAlso cmdNfe.Connection.State = ConnectionState.Open Then
+                cmdNfe.CommandText = "update downloadnfe set situacao='N', motivo='" & ex.Message.Replace("'", "''") & "' where iddownloadnfe =  " & idDownload
+                cmdNfe.ExecuteNonQuery()
+            End If
         Finally
             cmdNfe.Connection.Close()
         End Try

@@ -217,7 +217,12 @@ Partial Public Class FrmPrincipal
                         ' TipoDoAmbiente.
                         ws.ambiente = TipoDoAmbiente
                         docxml = ws.RecepcaoEvento(docxml)
-                        docxml.Save(Application.StartupPath.ToUpper & "\NFE\CARTA\RETORNO\RET-CARTA-" & nomeEnvio)
+                        ' The letter is already sent: a reply that cannot be saved is still read.
+                        Try
+                            docxml.Save(Application.StartupPath.ToUpper & "\NFE\CARTA\RETORNO\RET-CARTA-" & nomeEnvio)
+                        Catch exSalvar As Exception
+                            MsgBox("Não foi possivel gravar o retorno da carta de correção. Detalhes: " & exSalvar.Message)
+                        End Try
                         ' The row is moved to 'Aguardando' after the response is saved but before
                         ' it is inspected. If this update fails, the response is not processed and
                         ' the function returns False.
@@ -350,7 +355,7 @@ Partial Public Class FrmPrincipal
                     st = File.OpenText(Application.StartupPath.ToUpper & "\NFE\INUTILIZACAO\" & NomedoArquivoxml)
                     Dim xml As String = st.ReadToEnd
                     st.Close()
-                    Dim sfile As New FileStream(Application.StartupPath.ToUpper & "\NFE\INUTILIZACAO\PROT-" & NomedoArquivoxml, FileMode.OpenOrCreate, FileAccess.Write)
+                    Dim sfile As New FileStream(Application.StartupPath.ToUpper & "\NFE\INUTILIZACAO\PROT-" & NomedoArquivoxml, FileMode.Create, FileAccess.Write)
                     Dim sw As New StreamWriter(sfile)
                     ' The request file is inserted as raw text, so it must hold a single element
                     ' with no XML declaration, or the written wrapper is not well-formed XML.
@@ -383,7 +388,7 @@ Partial Public Class FrmPrincipal
                     st = File.OpenText(Application.StartupPath.ToUpper & "\NFE\CANCELAMENTO\" & NomedoArquivoxml)
                     Dim xml As String = st.ReadToEnd
                     st.Close()
-                    Dim sfile As New FileStream(Application.StartupPath.ToUpper & "\NFE\CANCELAMENTO\PROT-" & NomedoArquivoxml, FileMode.OpenOrCreate, FileAccess.Write)
+                    Dim sfile As New FileStream(Application.StartupPath.ToUpper & "\NFE\CANCELAMENTO\PROT-" & NomedoArquivoxml, FileMode.Create, FileAccess.Write)
                     Dim sw As New StreamWriter(sfile)
                     sw.Write("<procCancNFe versao=""2.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & xml & "<retCancNFe versao=""2.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & XmlRetorno & "</retCancNFe></procCancNFe>")
                     sw.Close()
@@ -439,7 +444,7 @@ Partial Public Class FrmPrincipal
                     st = File.OpenText(Application.StartupPath.ToUpper & "\NFE\CARTA\" & NomedoArquivoxml)
                     Dim xml As String = st.ReadToEnd
                     st.Close()
-                    Dim sfile As New FileStream(Application.StartupPath.ToUpper & "\NFE\CARTA\PROT-" & NomedoArquivoxml, FileMode.OpenOrCreate, FileAccess.Write)
+                    Dim sfile As New FileStream(Application.StartupPath.ToUpper & "\NFE\CARTA\PROT-" & NomedoArquivoxml, FileMode.Create, FileAccess.Write)
                     Dim sw As New StreamWriter(sfile)
                     sw.Write("<procEventoNFe versao=""1.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & xml & "<retEvento versao=""1.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & XmlRetorno & "</retEvento></procEventoNFe>")
                     sw.Close()

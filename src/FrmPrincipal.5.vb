@@ -31,7 +31,7 @@ Partial Public Class FrmPrincipal
                     Dim mXMLAssinado As String = sr.ReadToEnd
                     sr.Close()
                     'GERAR PROTOCOLO
-                    Dim fileXMLcomprotocolo As New FileStream(Application.StartupPath.ToUpper() + "\NFE\ENVIO\ASSINA\" & "PROT-" + NomedoArquivoxml, FileMode.OpenOrCreate, FileAccess.Write)
+                    Dim fileXMLcomprotocolo As New FileStream(Application.StartupPath.ToUpper() + "\NFE\ENVIO\ASSINA\" & "PROT-" + NomedoArquivoxml, FileMode.Create, FileAccess.Write)
                     Dim t As New StreamWriter(fileXMLcomprotocolo)
                     ' The signed XML is inserted as text, and the copied infProt goes inside
                     ' protNFe. Both wrappers use version 4.00 and the same namespace.
@@ -96,6 +96,7 @@ Partial Public Class FrmPrincipal
                     Dim udlFile As New StreamReader(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) & "\TALTATIX.UDL")
                     Dim conteudo As String
                     conteudo = udlFile.ReadToEnd
+                    udlFile.Close()
                     'Nome do banco e Servidor
                     NOMEBANCO = Mid(conteudo, InStr(conteudo, "Initial Catalog=") + 16, InStr(InStr(conteudo, "Initial Catalog=") + 16, conteudo, ";") - (InStr(conteudo, "Initial Catalog=") + 16))
                     ' Takes everything after "Data Source=" (12 characters) except the final
@@ -105,7 +106,7 @@ Partial Public Class FrmPrincipal
                     ' Catalog=" (16 characters) and the next semicolon.
                     NOMEIP = Mid(conteudo, InStr(conteudo, "Data Source=") + 12, Len(conteudo) - (InStr(conteudo, "Data Source=") + 12))
 
-                    If NOMEBANCO.Trim.Length > 0 And NOMEBANCO.Trim.Length > 0 Then
+                    If NOMEBANCO.Trim.Length > 0 And NOMEIP.Trim.Length > 0 Then
                         Dim DsDados As New DataSet
 
                         ' Certificado
@@ -368,18 +369,19 @@ Partial Public Class FrmPrincipal
             Dim settings As New XmlReaderSettings()
             ' Passing Nothing as the target namespace makes each schema use the targetNamespace
             ' declared in its own file.
-            settings.Schemas.Add(Nothing, Application.StartupPath.ToUpper() + "\NFE\Schemas\nfe_v2.00.xsd")
-            settings.Schemas.Add(Nothing, Application.StartupPath.ToUpper() + "\NFE\Schemas\leiauteNFe_v2.00.xsd")
-            settings.Schemas.Add(Nothing, Application.StartupPath.ToUpper() + "\NFE\Schemas\tiposBasico_v1.03.xsd")
+            settings.Schemas.Add(Nothing, Application.StartupPath.ToUpper() + "\NFE\Schemas\nfe_v4.00.xsd")
+            settings.Schemas.Add(Nothing, Application.StartupPath.ToUpper() + "\NFE\Schemas\leiauteNFe_v4.00.xsd")
+            settings.Schemas.Add(Nothing, Application.StartupPath.ToUpper() + "\NFE\Schemas\tiposBasico_v4.00.xsd")
             settings.Schemas.Add(Nothing, Application.StartupPath.ToUpper() + "\NFE\Schemas\xmldsig-core-schema_v1.01.xsd")
             AddHandler settings.ValidationEventHandler, AddressOf ValidationEventHandler
             ' Without this flag, warnings such as an element with no matching schema would not
             ' reach the handler.
             settings.ValidationFlags = settings.ValidationFlags Or XmlSchemaValidationFlags.ReportValidationWarnings
             settings.ValidationType = ValidationType.Schema
-            Dim vr As XmlReader = XmlReader.Create(xmlFile, settings)
-            Dim document As New XmlDocument()
-            document.Load(vr)
+            Using vr As XmlReader = XmlReader.Create(xmlFile, settings)
+                Dim document As New XmlDocument()
+                document.Load(vr)
+            End Using
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)

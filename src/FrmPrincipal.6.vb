@@ -83,6 +83,9 @@ Partial Public Class FrmPrincipal
                                         MsgBox("Erro ao atualizar registro Nfe de nota não enviada")
                                     End If
                                 End If
+                            ElseIf consrec.GetElementsByTagName("cStat").Item(0).InnerText = "105" Then
+                                ' The batch is still being processed: the note keeps its receipt for a later correction.
+                                NotifyIcon1.ShowBalloonTip(1000, "Nota Fiscal Eletrônica - Envio", Mid(consrec.GetElementsByTagName("xMotivo").Item(0).InnerText, 1, 200), ToolTipIcon.Info)
                             Else
                                 If abreConexao_executa("update notafiscal set situacao='N', recibo='', informacoes='" & Replace(Mid(consrec.GetElementsByTagName("xMotivo").Item(0).InnerText, 1, 200), "'", "''") & "' where idnota=" & idnota) Then
                                     NotifyIcon1.ShowBalloonTip(1000, "Nota Fiscal Eletrônica - Envio: Erro", Mid(consrec.GetElementsByTagName("xMotivo").Item(0).InnerText, 1, 200), ToolTipIcon.Error)
@@ -93,7 +96,8 @@ Partial Public Class FrmPrincipal
                         End If
                     Catch ex As Exception
                         MsgBox("Erro ao consultar Nfe. Detalhes " & ex.Message)
-                        If Not abreConexao_executa("update notafiscal set situacao='N', recibo='' where idnota=" & idnota) Then
+                        ' The note may already be authorized: it keeps its receipt, and with a protocol it is not reset.
+                        If String.IsNullOrEmpty(nProt) AndAlso Not abreConexao_executa("update notafiscal set situacao='N' where idnota=" & idnota) Then
                             MsgBox("Erro ao atualizar registro Nfe.")
                         End If
                     End Try
@@ -103,7 +107,7 @@ Partial Public Class FrmPrincipal
                     serie = ""
                     nomearquivo = ""
                     chnfe = ""
-                    nProt = "'"
+                    nProt = ""
                 Next
             End If
         Catch ex As Exception

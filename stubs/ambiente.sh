@@ -98,13 +98,14 @@ iniciar_banco() {
 }
 
 # The SEFAZ stand-in on localhost:$2, serving the suppliers' notes and keeping its records beside
-# the database; every web service address in NFETaltatix.exe.config points at it.
+# the database; every web service address in NFETaltatix.exe.config points at it, its host kept in
+# the path (the stand-in tells the homologation environment by it).
 iniciar_sefaz() {
     local p="$1" porta="$2"
     pkill -f "[S]efaz.exe $porta " || true
     mono "$STUBS/Sefaz/bin/Sefaz.exe" "$porta" "$STUBS/Sefaz/notas" "$p/BANCO/sefaz.xml" > "$p/sefaz.log" 2>&1 &
     esperar "$p/sefaz.log" "listening" || return 1
-    sed -i -E "s#<value>https?://[^/]+/#<value>http://localhost:$porta/#" "$p/NFETaltatix.exe.config"
+    sed -i -E "s#<value>https?://([^/]+)/#<value>http://localhost:$porta/\1/#" "$p/NFETaltatix.exe.config"
 }
 
 iniciar_tela() {

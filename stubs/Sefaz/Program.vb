@@ -110,7 +110,7 @@ Module Program
             If first Is Nothing Then Throw New BadRequest("Body SOAP vazio")
             Dim msg = FindMessage(body)
             If msg Is Nothing Then Throw New BadRequest("Nenhuma mensagem NF-e reconhecida no Body SOAP")
-            Dim answer = Handle(msg)
+            Dim answer = Handle(msg, req.Url.AbsolutePath)
             Dim op = If(req.Headers("SOAPAction"), "").Trim().Trim(""""c)
             op = op.Substring(op.LastIndexOf("/"c) + 1)
             Dim wrapped As String
@@ -171,12 +171,20 @@ Module Program
         Return Nothing
     End Function
 
-    Function Handle(msg As XmlElement) As String
+    Function Handle(msg As XmlElement, path As String) As String
         ' Signatures are checked on a copy of the message as its own document, so the SOAP envelope's
         ' namespace declarations do not take part in canonicalization.
         Dim own As New XmlDocument With {.PreserveWhitespace = True}
         own.LoadXml(msg.OuterXml)
         Dim m = own.DocumentElement
+        ' Each environment answers only its own tpAmb: an address of the homologation environment
+        ' (its host or setting name holds "hom") takes 2, any other address 1.
+        Dim received = If(path.IndexOf("hom", StringComparison.OrdinalIgnoreCase) >= 0, "2", "1")
+        If T(m, "tpAmb") <> "" AndAlso T(m, "tpAmb") <> received Then
+            Dim ret = "ret" & Char.ToUpper(m.LocalName(0)) & m.LocalName.Substring(1)
+            Return "<" & ret & " versao=""" & Ver(m, "4.00") & """ xmlns=""" & NS & """>" & E("tpAmb", received) & E("verAplic", VER_APLIC) &
+                   E("cStat", "252") & E("xMotivo", "Rejeição: Ambiente informado diverge do Ambiente de recebimento") & E("dhRecbto", NowStamp()) & "</" & ret & ">"
+        End If
         SyncLock Gate
             Select Case m.LocalName
                 Case "consStatServ" : Return StatusServico(m)

@@ -36,6 +36,40 @@ Public Class EnvioTestes
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (20, 'NFE000020.XML', 1, '', '', 'X', '', 'N', '" & demo.Replace("<cUF>35</cUF>", "<cUF>41</cUF>") & "')")
         Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 20")) = "N"), String.Join(" | ", MensagensAteAgora()))
         Assert.Contains("Rejei", CStr(Valor("select informacoes from notafiscal where idnota = 20")))
+
+        ' A note of the old layout (dEmi, no dhEmi) gets no key: it leaves the queue with the error and
+        ' is neither signed nor sent.
+        Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (21, 'NFE000021.XML', 1, '', '', 'X', '', 'N', '" &
+                 Text.RegularExpressions.Regex.Replace(demo, "<dhEmi>(.{10})[^<]*</dhEmi>", "<dEmi>$1</dEmi>") & "')")
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 21")) = "N"), String.Join(" | ", MensagensAteAgora()))
+        Assert.True(Esperar(Function() Ui(Function() Principal.TimerEnvio.Enabled)))
+        Assert.StartsWith("Erro ao realizar leitura/gravação do arquivo", CStr(Valor("select informacoes from notafiscal where idnota = 21")))
+        Assert.False(File.Exists(Arquivo("NFE", "ENVIO", "ASSINA", "NFE000021.XML")))
+        Assert.False(File.Exists(Arquivo("NFE", "ENVIO", "PROTOCOLO", "Recibo-NFE000021.XML")))
+    End Sub
+
+    <Fact>
+    Public Sub J8_J14_ConsultaDoReciboSemRespostaGuardaORecibo()
+        Dim demo = Text.RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(Raiz, "stubs", "dados.sql")), "<NFe .*</NFe>").Value
+        NotaAutorizada()
+        Dim configuracao = "NFeRetAutorizacao4_Producao"
+        Dim endereco = CStr(Global.NFETaltatix.My.MySettings.Default(configuracao))
+        Global.NFETaltatix.My.MySettings.Default(configuracao) = "http://localhost:1/fora-do-ar"
+        Try
+            ' The batch is received, then its receipt query finds no service: the note keeps the receipt.
+            Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (22, 'NFE000022.XML', 1, '', '', 'X', '', 'N', '" & demo & "')")
+            Assert.True(Esperar(Function() CStr(Valor("select informacoes from notafiscal where idnota = 22")) = "NÃO FOI POSSIVEL COMUNICAR COM O WEBSERVICE"), String.Join(" | ", MensagensAteAgora()))
+            Assert.True(Esperar(Function() Ui(Function() Principal.TimerEnvio.Enabled)))
+            Assert.NotEqual("", CStr(Valor("select recibo from notafiscal where idnota = 22")))
+            ' The automatic correction with no service keeps it as well.
+            Clicar(Principal.btnCorrigirNotas)
+            Assert.NotEqual("", CStr(Valor("select recibo from notafiscal where idnota = 22")))
+        Finally
+            Global.NFETaltatix.My.MySettings.Default(configuracao) = endereco
+        End Try
+        Clicar(Principal.btnCorrigirNotas)
+        Assert.Equal("S", CStr(Valor("select situacao from notafiscal where idnota = 22")))
+        Assert.NotEqual("", CStr(Valor("select protocolo from notafiscal where idnota = 22")))
     End Sub
 
     <Fact>
@@ -51,8 +85,15 @@ Public Class EnvioTestes
         Dim nota = NotaAutorizada()
         Dim chave = CStr(nota("chave"))
         Executar("insert into saida (nfe, baixa) values (1, 'S')")
-        Executar("update notafiscal set cancelado = 'S', XMLCancelamento = '" & Evento("110111", chave, "<descEvento>Cancelamento</descEvento><nProt>" & CStr(nota("protocolo")) & "</nProt><xJust>Cancelamento de teste da nota</xJust>") & "' where idnota = 1")
-        Assert.True(Esperar(Function() CStr(Valor("select isnull(cancelamentoenviado,'') from notafiscal where idnota = 1")) = "S"), String.Join(" | ", MensagensAteAgora()))
+        ' The reply's folder is missing: the authority has cancelled the note all the same.
+        Dim retorno = Arquivo("NFE", "CANCELAMENTO", "RETORNO")
+        Directory.Move(retorno, retorno & ".FORA")
+        Try
+            Executar("update notafiscal set cancelado = 'S', XMLCancelamento = '" & Evento("110111", chave, "<descEvento>Cancelamento</descEvento><nProt>" & CStr(nota("protocolo")) & "</nProt><xJust>Cancelamento de teste da nota</xJust>") & "' where idnota = 1")
+            Assert.True(Esperar(Function() CStr(Valor("select isnull(cancelamentoenviado,'') from notafiscal where idnota = 1")) = "S"), String.Join(" | ", MensagensAteAgora()))
+        Finally
+            Directory.Move(retorno & ".FORA", retorno)
+        End Try
         Assert.StartsWith("ProtCanc:", CStr(Valor("select informacoes from notafiscal where idnota = 1")))
         ' Unlinking the sale from the note is the last thing the cancellation writes.
         Assert.True(Esperar(Function() CInt(Valor("select count(*) from saida where nfe = 1")) = 0), String.Join(" | ", MensagensAteAgora()))

@@ -112,6 +112,10 @@ Public Class TelaTestes
         Assert.Equal("", CStr(Valor("select recibo from notafiscal where idnota = 9")))
         Assert.Contains("Rejei", CStr(Valor("select informacoes from notafiscal where idnota = 9")))
 
+        ' The note's signed file, and a longer protocol file left by an earlier run, which the new one replaces.
+        File.Copy(Arquivo("NFE", "ENVIO", "ASSINA", "NFE000001.XML"), Arquivo("NFE", "ENVIO", "ASSINA", "NFE000006.XML"), True)
+        File.WriteAllText(Arquivo("NFE", "ENVIO", "ASSINA", "PROT-NFE000006.XML"),
+                          File.ReadAllText(Arquivo("NFE", "ENVIO", "ASSINA", "PROT-NFE000001.XML")).Replace("</nfeProc>", "<!-- " & New String("x"c, 2000) & " --></nfeProc>"))
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, protocolo) values (6, 'NFE000006.XML', 1, '', '', 'N', '" & CStr(nota("recibo")) & "', '')")
         Clicar(Principal.btnCorrigirNotas)
         Dim r = Tabela("select situacao, chave, numnfe, protocolo from notafiscal where idnota = 6").Rows(0)
@@ -119,6 +123,9 @@ Public Class TelaTestes
         Assert.Equal(CStr(nota("chave")), CStr(r("chave")))
         Assert.Equal(1, CInt(r("numnfe")))
         Assert.NotEqual("", CStr(r("protocolo")))
+        Dim prot As New XmlDocument
+        prot.Load(Arquivo("NFE", "ENVIO", "ASSINA", "PROT-NFE000006.XML"))
+        Assert.Equal(CStr(r("protocolo")), prot.GetElementsByTagName("nProt")(0).InnerText)
     End Sub
 
     <Fact>
@@ -131,12 +138,19 @@ Public Class TelaTestes
         Executar("insert into compra (numero, idnotafiscal, mtforn, mtfisc) values (1000, 10, 10, 'PEDIDO 1000')")
         Dim chaveDigitada = ChaveFornecedor1
         Dim escolher = 8
+        Dim erroNoCabecalho As Exception = Nothing
         Dim resposta = Sub(f As Form)
                            If TypeOf f Is frmSenha Then
                                DirectCast(f, frmSenha).txtsenha.Text = senha
                                Clicar(f, "OK")
                            ElseIf TypeOf f Is frmCorrecaoNotas Then
                                Dim c = DirectCast(f, frmCorrecaoNotas)
+                               ' A click on a row header, as the grid reports it on Windows (column -1).
+                               Try
+                                   Chamar(c, "dgvnfe_CellClick", c.dgvnfe, New DataGridViewCellEventArgs(-1, 0))
+                               Catch ex As Exception
+                                   erroNoCabecalho = ex
+                               End Try
                                For Each linha As DataGridViewRow In c.dgvnfe.Rows
                                    If CInt(linha.Cells(1).Value) = escolher Then linha.Cells(0).Value = 1
                                Next
@@ -150,6 +164,7 @@ Public Class TelaTestes
         ComDialogos(resposta, Sub() Clicar(Principal.btnCManual))
         Assert.Equal("S", CStr(Valor("select situacao from notafiscal where idnota = 8")))
         Assert.Equal(ChaveFornecedor1, CStr(Valor("select chave from notafiscal where idnota = 8")))
+        Assert.Null(erroNoCabecalho)
 
         chaveDigitada = "123"
         escolher = 10
