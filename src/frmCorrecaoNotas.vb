@@ -121,8 +121,8 @@ Public Class frmCorrecaoNotas
   End Sub
 
   Private Sub dgvnfe_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvnfe.CellClick
-    ' A click on a row header has no column.
-    If e.ColumnIndex < 0 Then Exit Sub
+    ' A click on a column header is on no row: it checks nothing (with an empty list there is no current row).
+    If e.RowIndex < 0 Then Exit Sub
     Dim col As DataGridViewColumn = dgvnfe.Columns(e.ColumnIndex)
     If TypeOf col Is DataGridViewCheckBoxColumn Then
       Dim row As DataGridViewRow

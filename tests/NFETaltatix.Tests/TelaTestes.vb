@@ -138,19 +138,16 @@ Public Class TelaTestes
         Executar("insert into compra (numero, idnotafiscal, mtforn, mtfisc) values (1000, 10, 10, 'PEDIDO 1000')")
         Dim chaveDigitada = ChaveFornecedor1
         Dim escolher = 8
-        Dim erroNoCabecalho As Exception = Nothing
+        Dim marcadaPeloCabecalho = True
         Dim resposta = Sub(f As Form)
                            If TypeOf f Is frmSenha Then
                                DirectCast(f, frmSenha).txtsenha.Text = senha
                                Clicar(f, "OK")
                            ElseIf TypeOf f Is frmCorrecaoNotas Then
                                Dim c = DirectCast(f, frmCorrecaoNotas)
-                               ' A click on a row header, as the grid reports it on Windows (column -1).
-                               Try
-                                   Chamar(c, "dgvnfe_CellClick", c.dgvnfe, New DataGridViewCellEventArgs(-1, 0))
-                               Catch ex As Exception
-                                   erroNoCabecalho = ex
-                               End Try
+                               ' A click on the check column's header, as the grid reports it on Windows (row -1).
+                               Chamar(c, "dgvnfe_CellClick", c.dgvnfe, New DataGridViewCellEventArgs(0, -1))
+                               marcadaPeloCabecalho = c.dgvnfe.Rows.Cast(Of DataGridViewRow).Any(Function(l) CInt(l.Cells(0).Value) = 1)
                                For Each linha As DataGridViewRow In c.dgvnfe.Rows
                                    If CInt(linha.Cells(1).Value) = escolher Then linha.Cells(0).Value = 1
                                Next
@@ -164,7 +161,7 @@ Public Class TelaTestes
         ComDialogos(resposta, Sub() Clicar(Principal.btnCManual))
         Assert.Equal("S", CStr(Valor("select situacao from notafiscal where idnota = 8")))
         Assert.Equal(ChaveFornecedor1, CStr(Valor("select chave from notafiscal where idnota = 8")))
-        Assert.Null(erroNoCabecalho)
+        Assert.False(marcadaPeloCabecalho)
 
         chaveDigitada = "123"
         escolher = 10
