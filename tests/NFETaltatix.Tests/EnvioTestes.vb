@@ -57,6 +57,8 @@ Public Class EnvioTestes
         Global.NFETaltatix.My.MySettings.Default(configuracao) = "http://localhost:1/fora-do-ar"
         Try
             ' The batch is received, then its receipt query finds no service: the note keeps the receipt.
+            ' Its number (40) lies outside the range that J17 searches.
+            Executar("update numnfe set numnfe = 40 where serie = 1")
             Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (22, 'NFE000022.XML', 1, '', '', 'X', '', 'N', '" & demo & "')")
             Assert.True(Esperar(Function() CStr(Valor("select informacoes from notafiscal where idnota = 22")) = "NÃO FOI POSSIVEL COMUNICAR COM O WEBSERVICE"), String.Join(" | ", MensagensAteAgora()))
             Assert.True(Esperar(Function() Ui(Function() Principal.TimerEnvio.Enabled)))
