@@ -167,11 +167,7 @@ Partial Public Class FrmPrincipal
                             ws.ambiente = TipoDoAmbiente
                             xmlDoc = ws.Autorizacao(xmlDoc)
                             ' The batch is already sent: a reply that cannot be saved is still read.
-                            Try
-                                xmlDoc.Save(Application.StartupPath.ToUpper() + "\NFE\ENVIO\PROTOCOLO\Recibo-" + nomeArquivo)
-                            Catch exSalvar As Exception
-                                MsgBox("Não foi possivel gravar o recibo do lote. Detalhes: " + exSalvar.Message)
-                            End Try
+                            SalvarRetorno(xmlDoc, Function() Application.StartupPath.ToUpper() + "\NFE\ENVIO\PROTOCOLO\Recibo-" + nomeArquivo)
 
                             ' 103 (batch received) and 105 (batch in processing) both carry a
                             ' receipt in infRec. Any other cStat means the batch itself was
@@ -433,11 +429,7 @@ Partial Public Class FrmPrincipal
                     ws.ambiente = TipoDoAmbiente
                     xmlDoc2 = ws.Inutilizacao(xmlDoc2)
                     ' The range is already sent: a reply that cannot be saved is still read.
-                    Try
-                        xmlDoc2.Save(Application.StartupPath.ToUpper() + "\NFE\INUTILIZACAO\RETORNO\RET-inut-" + nomeArquivo)
-                    Catch exSalvar As Exception
-                        MsgBox("Não foi possivel gravar o retorno da inutilização. Detalhes: " + exSalvar.Message)
-                    End Try
+                    SalvarRetorno(xmlDoc2, Function() Application.StartupPath.ToUpper() + "\NFE\INUTILIZACAO\RETORNO\RET-inut-" + nomeArquivo)
 
                     ' 'Aguardando' is written once a response exists. If the confirmation update
                     ' below fails, the row keeps this text and is not picked up again.

@@ -21,6 +21,19 @@ Partial Public Class FrmPrincipal
         Return caminhoCompleto
     End Function
 
+    ''' <summary>
+    ''' Saves a reply of the authority's services. The request is already sent and acted on, so a
+    ''' save that fails (a missing folder, or a name that CaminhoDentroDaPasta refuses: the path is
+    ''' made in here) is only shown, and the caller still reads the reply.
+    ''' </summary>
+    Private Sub SalvarRetorno(retorno As XmlDocument, caminho As Func(Of String))
+        Try
+            retorno.Save(caminho())
+        Catch ex As Exception
+            MsgBox("Não foi possivel gravar o retorno do serviço. Detalhes: " & ex.Message)
+        End Try
+    End Sub
+
     Private Sub CriarPastas()
         Try
             ' When \nfe is missing, this call creates only that folder. The subfolders are created
@@ -125,11 +138,7 @@ Partial Public Class FrmPrincipal
                     ' is still read.
                     docProt = ws.RecepcaoEvento(docEvento)
                     'Salva arquivo
-                    Try
-                        docProt.Save(CaminhoDentroDaPasta(Application.StartupPath.ToUpper & "\NFE\CANCELAMENTO\RETORNO\", "RET-CANC-" & arquivo))
-                    Catch exSalvar As Exception
-                        MsgBox("Não foi possivel gravar o retorno do cancelamento. Detalhes: " & exSalvar.Message)
-                    End Try
+                    SalvarRetorno(docProt, Function() CaminhoDentroDaPasta(Application.StartupPath.ToUpper & "\NFE\CANCELAMENTO\RETORNO\", "RET-CANC-" & arquivo))
                     ' The first cStat in the response is the batch status. The event's own status
                     ' is read from infEvento, where 135 and 155 are both treated as accepted.
                     If docProt.GetElementsByTagName("cStat").Item(0).InnerText = "128" Then

@@ -218,11 +218,7 @@ Partial Public Class FrmPrincipal
                         ws.ambiente = TipoDoAmbiente
                         docxml = ws.RecepcaoEvento(docxml)
                         ' The letter is already sent: a reply that cannot be saved is still read.
-                        Try
-                            docxml.Save(Application.StartupPath.ToUpper & "\NFE\CARTA\RETORNO\RET-CARTA-" & nomeEnvio)
-                        Catch exSalvar As Exception
-                            MsgBox("Não foi possivel gravar o retorno da carta de correção. Detalhes: " & exSalvar.Message)
-                        End Try
+                        SalvarRetorno(docxml, Function() Application.StartupPath.ToUpper & "\NFE\CARTA\RETORNO\RET-CARTA-" & nomeEnvio)
                         ' The row is moved to 'Aguardando' after the response is saved but before
                         ' it is inspected. If this update fails, the response is not processed and
                         ' the function returns False.
