@@ -77,36 +77,36 @@ consultanfe:
             Dim xmlString As String = "<?xml version=""1.0"" encoding=""UTF-8""?><distDFeInt xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""1.01"">" + "<tpAmb>1</tpAmb>" + "<cUFAutor>" & CodigoDoEstado & "</cUFAutor>" + "<CNPJ>" + cnpj + "</CNPJ>" + "<distNSU><ultNSU>" + maxNsu.ToString().PadLeft(15, "0"c) + "</ultNSU></distNSU>" + "</distDFeInt>"
 
             Dim docXML As New Xml.XmlDocument
-            Dim resultadoTreatXML As New Xml.XmlDocument
+            Dim resultadoXML As New Xml.XmlDocument
 
             docXML.LoadXml(xmlString)
             Dim nfeObj As New NFeDistribuicaoDFeAN.NFeDistribuicaoDFe
             'chamar a propriedade passando o certificado digital usado na assinatura
             nfeObj.ClientCertificates.Add(ocertificadoGlobal)
-            resultadoTreatXML.LoadXml(nfeObj.nfeDistDFeInteresse(docXML).OuterXml)
+            resultadoXML.LoadXml(nfeObj.nfeDistDFeInteresse(docXML).OuterXml)
 
-            resultadoTreatXML.Save("c:\taltatix\nfe\recebimento.XML")
+            resultadoXML.Save("c:\taltatix\nfe\recebimento.XML")
 Analisa:
             ' maxNSU is the highest NSU the service holds for this CNPJ. It is compared with the
             ' last NSU of this page to decide whether to fetch again.
-            Dim ultNSU As Integer = resultadoTreatXML.GetElementsByTagName("maxNSU").Item(0).InnerText
-            Dim ultimoNSU As Integer = resultadoTreatXML.GetElementsByTagName("ultNSU").Item(0).InnerText
+            Dim maxNsuServico As Integer = resultadoXML.GetElementsByTagName("maxNSU").Item(0).InnerText
+            Dim ultimoNSU As Integer = resultadoXML.GetElementsByTagName("ultNSU").Item(0).InnerText
 
             ' 138 means documents were returned and 137 means there are no new ones. Any other
             ' status falls through to the saved-file fallback or to an error.
-            If resultadoTreatXML.GetElementsByTagName("cStat").Item(0).InnerText = "138" Then
+            If resultadoXML.GetElementsByTagName("cStat").Item(0).InnerText = "138" Then
 
                 Dim doczipDoc As New Xml.XmlDocument
 
-                If resultadoTreatXML.GetElementsByTagName("docZip").Count > 0 Then
+                If resultadoXML.GetElementsByTagName("docZip").Count > 0 Then
                     If mCommand.Connection Is Nothing OrElse mCommand.Connection.State <> ConnectionState.Open Then
                         mCommand.Connection = New SqlConnection(getStrCNX())
                         mCommand.Connection.Open()
                     End If
 
-                    For intDocZip As Integer = 0 To resultadoTreatXML.GetElementsByTagName("docZip").Count - 1
+                    For intDocZip As Integer = 0 To resultadoXML.GetElementsByTagName("docZip").Count - 1
                         Dim notasafsFile As New Xml.XmlDocument
-                        Dim decodeString As Byte() = Convert.FromBase64String(resultadoTreatXML.GetElementsByTagName("docZip").Item(intDocZip).InnerText)
+                        Dim decodeString As Byte() = Convert.FromBase64String(resultadoXML.GetElementsByTagName("docZip").Item(intDocZip).InnerText)
                         Dim decompressed As String = Text.Encoding.UTF8.GetString(DecompressGZip(decodeString))
                         doczipDoc.LoadXml(decompressed)
 
@@ -114,7 +114,7 @@ Analisa:
                         ' This relies on NSU being its first attribute and 15 digits long. The
                         ' cursor moves forward before the skip checks, so skipped documents still
                         ' advance it.
-                        maxNsu = Mid(resultadoTreatXML.GetElementsByTagName("docZip").Item(intDocZip).OuterXml.ToString(), 14, 15)
+                        maxNsu = Mid(resultadoXML.GetElementsByTagName("docZip").Item(intDocZip).OuterXml.ToString(), 14, 15)
                         Try
                             ' Summary documents carry cSitNFe. Documents without it are skipped
                             ' when their cStat is 100. A missing tag or a failed conversion also
@@ -151,7 +151,7 @@ Analisa:
                         ' '.', '@' and '-'.
                         mCommand.Parameters.Add("@nomeFornecedor", SqlDbType.VarChar).Value = regex.Replace(doczipDoc.GetElementsByTagName("xNome").Item(0).InnerText, "").ToString()
                         mCommand.Parameters.Add("@chave", SqlDbType.VarChar).Value = doczipDoc.GetElementsByTagName("chNFe").Item(0).InnerText
-                        mCommand.Parameters.Add("@nsu", SqlDbType.Int).Value = Mid(resultadoTreatXML.GetElementsByTagName("docZip").Item(intDocZip).OuterXml.ToString(), 14, 15)
+                        mCommand.Parameters.Add("@nsu", SqlDbType.Int).Value = Mid(resultadoXML.GetElementsByTagName("docZip").Item(intDocZip).OuterXml.ToString(), 14, 15)
                         mCommand.Parameters.Add("@dataemissao", SqlDbType.DateTime).Value = doczipDoc.GetElementsByTagName("dhEmi").Item(0).InnerText
                         ' vNF uses a dot as the decimal mark. Swapping it for a comma lets CDec
                         ' parse under a comma-decimal culture, e.g. "1234.56" becomes 1234,56.
@@ -167,21 +167,21 @@ Analisa:
 
                     ' Fetches the next page until the last NSU read reaches the service's maxNSU.
                     ' The connection stays open across pages and closes only after the last one.
-                    If maxNsu < ultNSU Then
+                    If maxNsu < maxNsuServico Then
                         GoTo consultanfe
                     End If
                     mCommand.Connection.Close()
                 Else
                     MsgBox("Não existe retorno, para este CNPJ")
                 End If
-            ElseIf resultadoTreatXML.GetElementsByTagName("cStat").Item(0).InnerText = "137" Then
+            ElseIf resultadoXML.GetElementsByTagName("cStat").Item(0).InnerText = "137" Then
                 MsgBox("Não existem documentos novos!", vbExclamation)
             ElseIf File.Exists("c:\taltatix\recebimento.XML") Then
-                resultadoTreatXML.Load("c:\taltatix\recebimento.XML")
+                resultadoXML.Load("c:\taltatix\recebimento.XML")
                 File.Delete("c:\taltatix\recebimento.XML")
                 GoTo Analisa
             Else
-                Throw New Exception("Erro na consulta: " & resultadoTreatXML.GetElementsByTagName("xMotivo").Item(0).InnerText)
+                Throw New Exception("Erro na consulta: " & resultadoXML.GetElementsByTagName("xMotivo").Item(0).InnerText)
 
             End If
         Catch ex As Exception

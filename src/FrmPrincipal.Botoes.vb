@@ -150,7 +150,7 @@ Partial Public Class FrmPrincipal
             Dim senha_superrestrita As String = InputBox("NFE Restrita", "Digite a senha super restrita", True).Getvalue
             Dim senhasuperrestritacalculada As String = CalculaSenhaSuperRestrita(CGC)
             Dim usuario_codigo As String = ""
-            Dim nunnfe_atual As String = ""
+            Dim numnfe_atual As String = ""
             If senha_superrestrita = senhasuperrestritacalculada Then
 
                 Dim numnfe As String = ""
@@ -162,7 +162,7 @@ Partial Public Class FrmPrincipal
                     If ds.Tables(0).Rows.Count > 0 Then
                         If ds.Tables(0).Rows.Count = 1 Then
                             Banco("select top 1 numnfe from numnfe ", ds)
-                            nunnfe_atual = ds.Tables(0).Rows(0)(0)
+                            numnfe_atual = ds.Tables(0).Rows(0)(0)
                             senha = InputBox("Operador", "Digite a senha do operador", True).Getvalue
                             Banco(String.Format("Select codigo from vendas where senha = '{0}'", Replace(senha, "'", "''")), ds)
                             If ds.Tables(0).Rows.Count > 0 Then
@@ -173,7 +173,7 @@ Partial Public Class FrmPrincipal
                                 Exit Sub
                             End If
                             If abreConexao_executa("update numnfe set numnfe = " & numnfe) Then
-                                abreConexao_executa(String.Format("insert into logoperacional (data,operador,form,entidade,descricao) values ('{0}',{1},'NFE','Alteração Numero Nfe','Numero alterado de {2} para {3}')", Format(Now, "yyyy-MM-dd HH:mm"), usuario_codigo, nunnfe_atual, numnfe))
+                                abreConexao_executa(String.Format("insert into logoperacional (data,operador,form,entidade,descricao) values ('{0}',{1},'NFE','Alteração Numero Nfe','Numero alterado de {2} para {3}')", Format(Now, "yyyy-MM-dd HH:mm"), usuario_codigo, numnfe_atual, numnfe))
                                 Me.Close()
                             Else
                                 MsgBox("Erro ao atualizar resgistro em NUmnfe")
@@ -193,7 +193,7 @@ Partial Public Class FrmPrincipal
                                     Exit Sub
                                 End If
                                 If abreConexao_executa("update numnfe set numnfe = " & numnfe & " where serie = " & serie) Then
-                                    abreConexao_executa(String.Format("insert into logoperacional (data,operador,form,entidade,descricao) values ('{0}',{1},'NFE','Alteração Numero Nfe','Numero alterado de {2} para {3} da serie {4}')", Format(Now, "yyyy-MM-dd HH:mm"), usuario_codigo, nunnfe_atual, numnfe, serie))
+                                    abreConexao_executa(String.Format("insert into logoperacional (data,operador,form,entidade,descricao) values ('{0}',{1},'NFE','Alteração Numero Nfe','Numero alterado de {2} para {3} da serie {4}')", Format(Now, "yyyy-MM-dd HH:mm"), usuario_codigo, numnfe_atual, numnfe, serie))
                                     Me.Close()
                                 Else
                                     MsgBox("Numero nfe NÃO FOI ALTERADO, verifique se existe o registro para a serie informada")
@@ -235,8 +235,8 @@ Partial Public Class FrmPrincipal
             Dim f As New frmSenha
             f.ShowDialog()
             If f.txtsenha.Text.Trim = senha Then
-                Dim fcrrccao As New frmCorrecaoNotas
-                fcrrccao.ShowDialog()
+                Dim fcorrecao As New frmCorrecaoNotas
+                fcorrecao.ShowDialog()
             Else
                 MsgBox("Senha invalida")
             End If
@@ -264,15 +264,15 @@ Partial Public Class FrmPrincipal
     End Sub
     Private Sub TimeDownload_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimeDownload.Tick
         Try
-            Dim init As New DownloadNFE
-            init.consultarDownload(CodigoDoEstado, CGC)
+            Dim download As New DownloadNFE
+            download.consultarDownload(CodigoDoEstado, CGC)
         Catch ex As Exception
             MsgBox("Erro ao baixar xml automático. Detalhes: " & ex.Message)
         End Try
     End Sub
     Private Sub exportarxml_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles exportarxml.Click
-        Dim ftpXML As New frmexportarxml
-        ftpXML.ShowDialog()
+        Dim fexportar As New frmexportarxml
+        fexportar.ShowDialog()
     End Sub
 #End Region
 

@@ -113,7 +113,6 @@ Partial Public Class FrmPrincipal
         Dim docEvento, docProt As XmlDocument
         Dim motivo As String
         Dim idcompra As Integer
-        Dim dsItens As DataSet
         Dim idestoquedia As Integer
         Try
             Banco("select idnota, nomearquivo,XMLCancelamento from notafiscal where SITUACAO='S' AND cancelado='S' and  (cancelamentoenviado = 'N' or isnull(cancelamentoenviado,'')='') and nomearquivo <> '' ", ds)
@@ -159,18 +158,18 @@ Partial Public Class FrmPrincipal
                                     idcompra = ds.Tables(0).Rows(0)(0)
                                     If idcompra > 0 Then
                                         Try
-                                            Dim RECarga As New DataSet
-                                            Banco("SELECT CODPROD, QUANT FROM ENTRADA WHERE IDCOMPRA =" & ds.Tables(0).Rows(0)(0) & " AND isnull(CANCELADO,'N') <> 'S'", RECarga)
+                                            Dim dsItens As New DataSet
+                                            Banco("SELECT CODPROD, QUANT FROM ENTRADA WHERE IDCOMPRA =" & ds.Tables(0).Rows(0)(0) & " AND isnull(CANCELADO,'N') <> 'S'", dsItens)
 
                                             ' Each entry row gets its own connection and
                                             ' transaction. A failure rolls back only the current
                                             ' row and stops the loop. Rows already committed stay
                                             ' reversed, and the purchase is not marked cancelled.
-                                            For Each row As DataRow In RECarga.Tables(0).Rows
-                                                Dim cmdFExec2x = New SqlCommand
+                                            For Each row As DataRow In dsItens.Tables(0).Rows
+                                                Dim cmdEstoque = New SqlCommand
                                                 idestoquedia = 0
                                                 Try
-                                                    With cmdFExec2x
+                                                    With cmdEstoque
                                                         .Connection = New SqlConnection(getStrCNX)
                                                         .Connection.Open()
                                                         .Transaction = .Connection.BeginTransaction
@@ -250,10 +249,10 @@ Partial Public Class FrmPrincipal
 
                                                     End With
                                                 Catch exCorrEstq As Exception
-                                                    cmdFExec2x.Transaction.Rollback()
+                                                    cmdEstoque.Transaction.Rollback()
                                                     Throw New Exception("Erro: " & exCorrEstq.Message)
                                                 Finally
-                                                    cmdFExec2x.Connection.Close()
+                                                    cmdEstoque.Connection.Close()
                                                 End Try
 
                                             Next

@@ -14,7 +14,7 @@ Partial Public Class FrmPrincipal
         Dim cmdSequencia As New SqlClient.SqlCommand
         Dim rsRetorno As SqlClient.SqlDataReader
         Dim strXml As String = ""
-        Dim docXmlLiveEvento As XmlDocument = New XmlDocument
+        Dim docXmlEnvioEvento As XmlDocument = New XmlDocument
         Dim docXmlRetornoEvento As XmlDocument = New XmlDocument
         Dim IdLote As String = ""
         Dim id As String = ""
@@ -76,15 +76,15 @@ Partial Public Class FrmPrincipal
                 "</infEvento>" & _
                 "</evento>" & _
                 "</envEvento>"
-            docXmlLiveEvento.LoadXml(strXml)
+            docXmlEnvioEvento.LoadXml(strXml)
             ' Each key reuses the same conf- file name, so resending overwrites the earlier
             ' request and its ret-conf- response.
-            docXmlLiveEvento.Save(Application.StartupPath.ToUpper & "\nfe\entrada\eventos\conf-" & chave & ".xml")
+            docXmlEnvioEvento.Save(Application.StartupPath.ToUpper & "\nfe\entrada\eventos\conf-" & chave & ".xml")
             ' The signature is written into the file on disk, so the order save, sign, reload
-            ' matters. Sending docXmlLiveEvento without the reload would send the unsigned
+            ' matters. Sending docXmlEnvioEvento without the reload would send the unsigned
             ' document.
             If AssinarEventos(Application.StartupPath.ToUpper & "\nfe\entrada\eventos\conf-" & chave & ".xml", False) Then
-                docXmlLiveEvento.Load(Application.StartupPath.ToUpper & "\nfe\entrada\eventos\conf-" & chave & ".xml")
+                docXmlEnvioEvento.Load(Application.StartupPath.ToUpper & "\nfe\entrada\eventos\conf-" & chave & ".xml")
                 If TipoDoAmbiente = 1 Then 'PRODUCAO
                     Dim RecepcaoEvento As New NfeEventoAN.RecepcaoEvento
                     Dim nfeCabecMsg = New NfeEventoAN.nfeCabecMsg
@@ -92,7 +92,7 @@ Partial Public Class FrmPrincipal
                     nfeCabecMsg.cUF = CodigoDoEstado 'Código da UF do Web Service, onde será enviado as informações.
                     RecepcaoEvento.nfeCabecMsgValue = nfeCabecMsg
                     RecepcaoEvento.ClientCertificates.Add(ocertificadoGlobal)
-                    docXmlRetornoEvento.LoadXml(ws.nfeRecepcaoEventoNF(docXmlLiveEvento).OuterXml)
+                    docXmlRetornoEvento.LoadXml(ws.nfeRecepcaoEventoNF(docXmlEnvioEvento).OuterXml)
                 Else 'HOMOLOGACAO
                     Dim RecepcaoEvento As New homNfeEventoAN.RecepcaoEvento
                     Dim nfeCabecMsg = New homNfeEventoAN.nfeCabecMsg
@@ -100,7 +100,7 @@ Partial Public Class FrmPrincipal
                     nfeCabecMsg.cUF = CodigoDoEstado 'Código da UF do Web Service, onde será enviado as informações.
                     RecepcaoEvento.nfeCabecMsgValue = nfeCabecMsg
                     RecepcaoEvento.ClientCertificates.Add(ocertificadoGlobal)
-                    docXmlRetornoEvento.LoadXml(RecepcaoEvento.nfeRecepcaoEvento(docXmlLiveEvento).OuterXml)
+                    docXmlRetornoEvento.LoadXml(RecepcaoEvento.nfeRecepcaoEvento(docXmlEnvioEvento).OuterXml)
                 End If
                 docXmlRetornoEvento.Save(Application.StartupPath.ToUpper & "\nfe\entrada\eventos\ret-conf-" & chave & ".xml")
                 ' The first cStat in document order is taken as the lot status; 128 is the
@@ -109,12 +109,12 @@ Partial Public Class FrmPrincipal
                     ' Both 135 and 136 store the returned nProt. Only 135 returns True; 136 also
                     ' marks the row situacao='N' and returns False.
                     If docXmlRetornoEvento.GetElementsByTagName("infEvento").Count > 0 AndAlso (docXmlRetornoEvento.GetElementsByTagName("infEvento").Item(0).Item("cStat").InnerText = "135" Or docXmlRetornoEvento.GetElementsByTagName("infEvento").Item(0).Item("cStat").InnerText = "136") Then 'Operacao foi confirmada pelo destinaratio
-                        Dim lote As Integer = docXmlRetornoEvento.GetElementsByTagName("infEvento").Item(0).Item("cStat").InnerText
+                        Dim cStatEvento As Integer = docXmlRetornoEvento.GetElementsByTagName("infEvento").Item(0).Item("cStat").InnerText
                         cmdSequencia.Parameters.Clear()
                         cmdSequencia.CommandText = "update downloadnfe set protEventConfirmacao=@protocolo where iddownloadnfe= " & iddownloadnfe
                         cmdSequencia.Parameters.AddWithValue("@protocolo", docXmlRetornoEvento.GetElementsByTagName("infEvento").Item(0).Item("nProt").InnerText)
                         cmdSequencia.ExecuteNonQuery()
-                        If lote = 135 Then
+                        If cStatEvento = 135 Then
                             NotifyIcon1.ShowBalloonTip(1000, "Nota Fiscal Eletrônica - Confirmação da operação", docXmlRetornoEvento.GetElementsByTagName("infEvento").Item(0).Item("xMotivo").InnerText, Windows.Forms.ToolTipIcon.Info)
                             Return True
                         Else

@@ -100,7 +100,7 @@ Partial Public Class FrmPrincipal
                             xmlDoc.LoadXml(retorno.Trim().ToString())
 
 
-                            Dim array1(1, 1) As String
+                            Dim chaveDV(1, 1) As String
                             ' numNfe comes from the numNfe table of the series, not from the
                             ' invoice row.
                             numNfe = dsNfe.Tables(0).Rows(0).Item(0)
@@ -112,9 +112,9 @@ Partial Public Class FrmPrincipal
                             ' geraChaveDV returns the access key in (0,0) and its check digit in
                             ' (0,1). The key is built from dhEmi of this XML, so it matches the
                             ' emission date that is signed.
-                            array1 = Me.geraChaveDV(codNfe, numNfe, serie, xmlDoc.GetElementsByTagName("dhEmi").Item(0).InnerText)
-                            numChave = array1(0, 0)
-                            dvNfe = CInt(array1(0, 1))
+                            chaveDV = Me.geraChaveDV(codNfe, numNfe, serie, xmlDoc.GetElementsByTagName("dhEmi").Item(0).InnerText)
+                            numChave = chaveDV(0, 0)
+                            dvNfe = CInt(chaveDV(0, 1))
 
                             'Atualizando o Xml da nota com a chave
                             xmlDoc.GetElementsByTagName("infNFe").Item(0).Attributes("Id").Value = "NFe" + numChave

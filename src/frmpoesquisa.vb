@@ -4,12 +4,12 @@ Imports BarcodeLib
 
 Public Class frmpoesquisa
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles btnpesquisa.Click
+    Private Sub btnpesquisa_Click(sender As Object, e As EventArgs) Handles btnpesquisa.Click
         ' The main form's send timer stays off for the whole search. The Finally block turns it
         ' back on even when a lookup throws.
         FrmPrincipal.TimerEnvio.Enabled = False
         Dim final As Integer
-        Dim cretas As Integer
+        Dim encontradas As Integer
         Try
 
             ' The month must be 1 to 12, the start number at least 1, and the end number strictly
@@ -45,13 +45,13 @@ Public Class frmpoesquisa
                     If xmlRet.GetElementsByTagName("nProt").Count > 0 Then
                         prot = xmlRet.GetElementsByTagName("nProt").Item(0).InnerText
                         dgvNfe.Rows.Add(i, chave, prot)
-                        cretas = cretas + 1
+                        encontradas = encontradas + 1
                     End If
 
 
                 Next
-                If cretas > 0 Then
-                    MsgBox("Operação concluida com sucesso. Nfe encontradas: " + cretas.ToString, vbInformation)
+                If encontradas > 0 Then
+                    MsgBox("Operação concluida com sucesso. Nfe encontradas: " + encontradas.ToString, vbInformation)
                 Else
                     MsgBox("Nenhuma Nfe encontrada", vbInformation)
                 End If
