@@ -105,7 +105,6 @@ Analisa:
                     End If
 
                     For intDocZip As Integer = 0 To resultadoXML.GetElementsByTagName("docZip").Count - 1
-                        Dim notasafsFile As New Xml.XmlDocument
                         Dim decodeString As Byte() = Convert.FromBase64String(resultadoXML.GetElementsByTagName("docZip").Item(intDocZip).InnerText)
                         Dim decompressed As String = Text.Encoding.UTF8.GetString(DecompressGZip(decodeString))
                         doczipDoc.LoadXml(decompressed)
@@ -114,7 +113,7 @@ Analisa:
                         ' This relies on NSU being its first attribute and 15 digits long. The
                         ' cursor moves forward before the skip checks, so skipped documents still
                         ' advance it.
-                        maxNsu = Mid(resultadoXML.GetElementsByTagName("docZip").Item(intDocZip).OuterXml.ToString(), 14, 15)
+                        maxNsu = Mid(resultadoXML.GetElementsByTagName("docZip").Item(intDocZip).OuterXml, 14, 15)
                         Try
                             ' Summary documents carry cSitNFe. Documents without it are skipped
                             ' when their cStat is 100. A missing tag or a failed conversion also
@@ -149,9 +148,9 @@ Analisa:
                         mCommand.CommandText = "insert into downloadnfe (chave,situacao,nomefornecedor,nsu,dataemissao,valornfe,cnpj,numeroCompra) values (@chave,'N',@nomeFornecedor,@nsu,@dataemissao,@valornfe,@cnpj,@numeroCompra) "
                         ' Removes every character except letters, digits, underscore, whitespace,
                         ' '.', '@' and '-'.
-                        mCommand.Parameters.Add("@nomeFornecedor", SqlDbType.VarChar).Value = regex.Replace(doczipDoc.GetElementsByTagName("xNome").Item(0).InnerText, "").ToString()
+                        mCommand.Parameters.Add("@nomeFornecedor", SqlDbType.VarChar).Value = regex.Replace(doczipDoc.GetElementsByTagName("xNome").Item(0).InnerText, "")
                         mCommand.Parameters.Add("@chave", SqlDbType.VarChar).Value = doczipDoc.GetElementsByTagName("chNFe").Item(0).InnerText
-                        mCommand.Parameters.Add("@nsu", SqlDbType.Int).Value = Mid(resultadoXML.GetElementsByTagName("docZip").Item(intDocZip).OuterXml.ToString(), 14, 15)
+                        mCommand.Parameters.Add("@nsu", SqlDbType.Int).Value = Mid(resultadoXML.GetElementsByTagName("docZip").Item(intDocZip).OuterXml, 14, 15)
                         mCommand.Parameters.Add("@dataemissao", SqlDbType.DateTime).Value = doczipDoc.GetElementsByTagName("dhEmi").Item(0).InnerText
                         ' vNF uses a dot as the decimal mark. Swapping it for a comma lets CDec
                         ' parse under a comma-decimal culture, e.g. "1234.56" becomes 1234,56.

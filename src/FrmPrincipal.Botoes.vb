@@ -46,7 +46,7 @@ Partial Public Class FrmPrincipal
                             Dim consrec As XmlDocument = New XmlDocument
                             consrec.LoadXml(sql)
 
-                            ws.ambiente = CType(TipoDoAmbiente, WebService.amb)
+                            ws.ambiente = TipoDoAmbiente
                             consrec = ws.RetAutorizacao(consrec)
                             consrec.Save(Application.StartupPath.ToUpper & "\NFE\envio\protocolo\Protocolo-" & nomearquivo)
                             If consrec.GetElementsByTagName("cStat").Item(0).InnerText = "104" Then

@@ -386,7 +386,6 @@ Partial Public Class FrmPrincipal
                         ' sets situacao to 'N'.
                         If docRetorno.GetElementsByTagName("cStat").Item(0).InnerText = "138" Then
                             If docRetorno.GetElementsByTagName("docZip").Count > 0 Then
-                                Dim xmlNfeBaixado As New XmlDocument
                                 Dim arquivoEncodado As Byte()
                                 Dim xmlDesencodado As Byte()
                                 Dim XMLARRAYCONVERTIDO As String

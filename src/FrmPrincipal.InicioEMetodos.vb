@@ -122,7 +122,7 @@ Partial Public Class FrmPrincipal
 
                             CodigoDoEstado = CODUF(TUF.Text)
                             TipoDoAmbiente = 1
-                            GroupResultado.Location = New Point(1, 0 + 10)
+                            GroupResultado.Location = New Point(1, 10)
 
                             Dim certificadonome As String
                             certificadonome = DsDados.Tables(0).Rows(0).Item(1).ToString
@@ -166,7 +166,6 @@ Partial Public Class FrmPrincipal
     ''' user is prompted only if it is absent. Returns True once ocertificadoGlobal is set.
     ''' </summary>
     Public Function SelecionarCertificado(ByVal nomedocertificado As String) As Boolean
-        Dim ocertificado As New X509Certificate2
         Dim ocertificadostore As New X509Store
 
         Dim lOcertificadoSelecionadoCollection As X509Certificate2Collection
@@ -205,7 +204,6 @@ Partial Public Class FrmPrincipal
                             If lCertificadosFiltradosCollection.Count > 0 Then
 
                                 ocertificadoGlobal = lCertificadosFiltradosCollection(0)
-                                Dim ds As New DataSet
 
                                 ' Quotes are doubled so the subject stays one SQL literal. The
                                 ' update has no WHERE clause and so writes every empresa row. A
@@ -254,7 +252,6 @@ Partial Public Class FrmPrincipal
                             If lCertificadosFiltradosCollection.Count > 0 Then
 
                                 ocertificadoGlobal = lCertificadosFiltradosCollection(0)
-                                Dim ds As New DataSet
 
                                 If abreConexao_executa("Update empresa set nomecertificado='" + osubject.Replace("'", "''") + "'") = False Then
                                     MsgBox("Não foi possivel gravar no banco de dados o certificado selecionado")
@@ -299,7 +296,7 @@ Partial Public Class FrmPrincipal
 
             lstValida.Text = lstValida.Text + vbCrLf + args.Message
             GroupResultado.Visible = True
-            GroupResultado.Location = New Point(1, 0 + 17)
+            GroupResultado.Location = New Point(1, 17)
             Me.Show()
         End If
     End Sub

@@ -15,30 +15,21 @@ Partial Public Class FrmPrincipal
         Dim dsNfe As DataSet = New DataSet
         Dim idnota, numnfe As Integer
         Dim serie As String
-        Dim InPUT As String       ''File name including path
-        Dim OUTPUT As String      ''File name including path
-        Dim Xml1 As String = ""   ''Field Texto.Caracteres Longo, size 3,000,000 1:1
         Dim chave As String       ''Field Texto.Caracteres, size 70 0:1
         Dim numChave As String
-        Dim sSql As String
-        Dim StatusEnvio As Boolean
         Dim recibo, protocolo As String  ''Field Texto.Caracteres, size 20 0:1
         Dim xmlDoc As Xml.XmlDocument = New Xml.XmlDocument
         Dim retTxt As String = ""
         protocolo = ""
-        Dim xmlRetorno As Xml.XmlDocument
         Dim codNfe As String
         Dim dvNfe As Integer
         '##############################
         'Valida a regra da expressao regular antes de importar para o xml
         Dim expressaoReg As New Regex("[^a-z0-9-\s]", RegexOptions.IgnoreCase)
         Dim retorno As String
-        Dim tpAmb As Short
         Dim nomeArquivo As String
-        Dim pasta As String
         Dim tentativas As Short
         Dim aguarde As Boolean
-        Dim cStat As String
         '##############################
 
 
@@ -65,7 +56,6 @@ Partial Public Class FrmPrincipal
                 idnota = CInt(dsNfe.Tables(0).Rows(0).Item(2))
                 serie = dsNfe.Tables(0).Rows(0).Item("serie")
                 nomeArquivo = dsNfe.Tables(0).Rows(0).Item("nomearquivo")
-                pasta = Application.StartupPath.ToUpper + "\NFE\ENVIO\" + nomeArquivo
                 retorno = dsNfe.Tables(0).Rows(0).Item("xml1")
                 Dim informacoes As String = dsNfe.Tables(0).Rows(0).Item("informacoes")
                 chave = dsNfe.Tables(0).Rows(0).Item("chave")
@@ -97,7 +87,7 @@ Partial Public Class FrmPrincipal
                             '##################################################################
                             'Assina e envia para a receita e alem de armazenar em uma pasta local
 
-                            xmlDoc.LoadXml(retorno.Trim().ToString())
+                            xmlDoc.LoadXml(retorno.Trim())
 
 
                             Dim chaveDV(1, 1) As String
@@ -128,7 +118,7 @@ Partial Public Class FrmPrincipal
                                 xmlDoc.GetElementsByTagName("dest").Item(0).Item("xNome").InnerText = "NF-E EMITIDA EM AMBIENTE DE HOMOLOGACAO - SEM VALOR FISCAL"
                             End If
 
-                            retorno = xmlDoc.OuterXml.ToString()
+                            retorno = xmlDoc.OuterXml
                             atualizaxml1(retorno, CStr(idnota))
                             xmlDoc.Save(Application.StartupPath.ToUpper + "\NFE\ENVIO\" + nomeArquivo)
 
@@ -162,7 +152,7 @@ Partial Public Class FrmPrincipal
                             xmlE += "</enviNFe>"
 
                             xmlDoc.LoadXml(xmlE)
-                            retorno = xmlDoc.OuterXml.ToString()
+                            retorno = xmlDoc.OuterXml
 
                             ws.ambiente = TipoDoAmbiente
                             xmlDoc = ws.Autorizacao(xmlDoc)
@@ -183,7 +173,6 @@ Partial Public Class FrmPrincipal
 
                                     '''''''''consultando retorno
                                     Try
-                                        tpAmb = 0
                                         aguarde = False
 
                                         ' Polling needs the invoice id, receipt, number and key.
@@ -248,7 +237,7 @@ Partial Public Class FrmPrincipal
                                                             ' built above, so xml1 stores the wrapped document.
                                                             ' datan is copied from COMPRA.MTDATA of the same
                                                             ' invoice.
-                                                            If Module1.abreConexao_executa("update notafiscal set situacao='S', numnfe=" + CStr(numNfe) + ", chave ='" + numChave.Replace("'", "''") + "', protocolo='" + protocolo.Replace("'", "''") + "',informacoes='', xmsg='" + expressaoReg.Replace(retMsg, "").Replace("'", "''") + "', datan = (select MTDATA from COMPRA where IDNotaFiscal='" + CStr(idnota) + "'),xml1='" + retorno.ToString.Replace("'", "''") + "'" +
+                                                            If Module1.abreConexao_executa("update notafiscal set situacao='S', numnfe=" + CStr(numNfe) + ", chave ='" + numChave.Replace("'", "''") + "', protocolo='" + protocolo.Replace("'", "''") + "',informacoes='', xmsg='" + expressaoReg.Replace(retMsg, "").Replace("'", "''") + "', datan = (select MTDATA from COMPRA where IDNotaFiscal='" + CStr(idnota) + "'),xml1='" + retorno.Replace("'", "''") + "'" +
                                                                    "  where idnota= " + CStr(idnota)) Then
                                                                 ' The counter advances only after the invoice row is
                                                                 ' saved as authorized. A rejected or failed note
@@ -391,12 +380,10 @@ Partial Public Class FrmPrincipal
     ''' </summary>
     Private Function transmitirInutilizacao() As Boolean
 
-        Dim sSql As String
         Dim idnotainutilizacao As Integer
         Dim dsInutz As DataSet = New DataSet
         Dim nomeArquivo As String
-        Dim final, serie As Integer
-        Dim dsNfe As DataSet = New DataSet
+        Dim final As Integer
         Dim arquivo As String
         Dim versao As String
         Dim xmlDoc As Xml.XmlDocument

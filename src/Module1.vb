@@ -9,7 +9,6 @@ Imports System.Security.Cryptography.Xml
 Imports System.Xml
 Imports System.Xml.XPath
 Imports System.Xml.Serialization
-Imports NFETaltatix.cadeia
 Imports System.IO.Ports
 
 

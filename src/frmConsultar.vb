@@ -116,7 +116,7 @@ Public Class frmConsultar
                     download.situacao = dr("situacao")
                     ' Strips every character except letters, digits, underscore, whitespace, dot,
                     ' @ and hyphen, so "Acme & Cia." becomes "Acme  Cia.".
-                    download.nomeFornecedor = rgx.Replace(dr("nomeFornecedor").trim, "").ToString()
+                    download.nomeFornecedor = rgx.Replace(dr("nomeFornecedor").trim, "")
                     download.nsu = dr("nsu")
                     download.dataEmissao = dr("dataemissao")
                     download.valorNFE = dr("valorNfe")

@@ -29,7 +29,6 @@ Public Class frmCorrecaoNotas
   End Sub
 
   Public Function correcao(idnota As Integer, chave As String) As Boolean
-    Dim sr As New DataSet
     Dim XmlEnvio As New XmlDocument
     Dim s As New DataSet
     Try

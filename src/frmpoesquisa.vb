@@ -19,8 +19,6 @@ Public Class frmpoesquisa
                 final = CInt(txtnrofinal.Text)
                 ' Both ends are inclusive, and each number costs one web-service call.
                 For i = _inicial To final
-                    Dim arquivosGerados(1, 1) As String
-                    Dim ds, dsRetorno As New DataSet
                     Dim xmlretorno As New XmlDocument
                     Dim chave As String = ""
                     Dim xmlb As String
@@ -30,7 +28,6 @@ Public Class frmpoesquisa
                     ' the first day of the chosen month.
                     Dim chaveperdv As String(,) = FrmPrincipal.geraChaveDV(COLOCAZERO((Now.Year * i), 8), i, txtserie.Text, "01/" + txtmes.Text.Trim + "/" + txtano.Text.Trim)
                     chave = chaveperdv(0, 0)
-                    Dim dvchave As Integer = chaveperdv(0, 1)
                     xmlb = "<consSitNFe xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""4.00"">"
                     xmlb = xmlb & "<tpAmb>" & TipoDoAmbiente & "</tpAmb>"
                     xmlb = xmlb & "<xServ>CONSULTAR</xServ>"
