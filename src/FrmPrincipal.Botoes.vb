@@ -28,7 +28,7 @@ Partial Public Class FrmPrincipal
         Try
             TimerEnvio.Enabled = False
             Dim NumNfe, iTens, idnota As Integer
-            Dim sql, serie, nomearquivo, recnfe, nProt, chnfe As String
+            Dim xmlStr, serie, nomearquivo, recnfe, nProt, chnfe As String
             Banco("select idnota, nomearquivo, recibo, serie from notafiscal where isnull(recibo,'') <> ''  and isnull(nomearquivo,'') <> '' and (isnull(protocolo,'') = '' or protocolo='X')", ds1)
             If ds1.Tables(0).Rows.Count > 0 Then
                 For iTens = 0 To ds1.Tables(0).Rows.Count - 1
@@ -38,13 +38,13 @@ Partial Public Class FrmPrincipal
                     nomearquivo = ds1.Tables(0).Rows(iTens)("nomearquivo")
                     Try
                         If idnota > 0 And recnfe.Trim.Length > 0 Then
-                            sql = "<consReciNFe xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""4.00"">"
-                            sql = sql & "<tpAmb>" & TipoDoAmbiente & "</tpAmb>"
-                            sql = sql & "<nRec>" & recnfe & "</nRec>"
-                            sql = sql & "</consReciNFe>"
+                            xmlStr = "<consReciNFe xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""4.00"">"
+                            xmlStr = xmlStr & "<tpAmb>" & TipoDoAmbiente & "</tpAmb>"
+                            xmlStr = xmlStr & "<nRec>" & recnfe & "</nRec>"
+                            xmlStr = xmlStr & "</consReciNFe>"
 
                             Dim consrec As XmlDocument = New XmlDocument
-                            consrec.LoadXml(sql)
+                            consrec.LoadXml(xmlStr)
 
                             ws.ambiente = TipoDoAmbiente
                             consrec = ws.RetAutorizacao(consrec)
