@@ -13,7 +13,7 @@ Public Class EnvioTestes
     End Function
 
     <Fact>
-    Public Sub J8_NotaNaFilaEAutorizada()
+    Public Sub NotaNaFilaEAutorizada()
         Dim nota = NotaAutorizada()
         Dim chave = CStr(nota("chave"))
         Assert.Equal(44, chave.Length)
@@ -30,7 +30,7 @@ Public Class EnvioTestes
     End Sub
 
     <Fact>
-    Public Sub J8_NotaRejeitadaFicaNComMotivo()
+    Public Sub NotaRejeitadaFicaNComMotivo()
         Iniciar()
         Dim demo = Text.RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(Raiz, "stubs", "dados.sql")), "<NFe .*</NFe>").Value
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (20, 'NFE000020.XML', 1, '', '', 'X', '', 'N', '" & demo.Replace("<cUF>35</cUF>", "<cUF>41</cUF>") & "')")
@@ -49,7 +49,7 @@ Public Class EnvioTestes
     End Sub
 
     <Fact>
-    Public Sub J8_J14_ConsultaDoReciboSemRespostaGuardaORecibo()
+    Public Sub ConsultaDoReciboSemRespostaGuardaORecibo()
         Dim demo = Text.RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(Raiz, "stubs", "dados.sql")), "<NFe .*</NFe>").Value
         NotaAutorizada()
         Dim configuracao = "NFeRetAutorizacao4_Producao"
@@ -57,7 +57,7 @@ Public Class EnvioTestes
         Global.NFETaltatix.My.MySettings.Default(configuracao) = "http://localhost:1/fora-do-ar"
         Try
             ' The batch is received, then its receipt query finds no service: the note keeps the receipt.
-            ' Its number (40) lies outside the range that J17 searches.
+            ' Its number (40) lies outside the range that the search of issued notes covers.
             Executar("update numnfe set numnfe = 40 where serie = 1")
             Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (22, 'NFE000022.XML', 1, '', '', 'X', '', 'N', '" & demo & "')")
             Assert.True(Esperar(Function() CStr(Valor("select informacoes from notafiscal where idnota = 22")) = "NÃO FOI POSSIVEL COMUNICAR COM O WEBSERVICE"), String.Join(" | ", MensagensAteAgora()))
@@ -75,7 +75,7 @@ Public Class EnvioTestes
     End Sub
 
     <Fact>
-    Public Sub J8_DuplicidadeVaiParaCorrecao()
+    Public Sub DuplicidadeVaiParaCorrecao()
         Dim chave = CStr(NotaAutorizada()("chave"))
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, situacao, recibo, cancelado, chave) values (3, 'NFE000003.XML', 1, 'Rejeicao: Duplicidade de NF-e', 'X', '', 'N', '" & chave & "')")
         Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 3")) = "S"), String.Join(" | ", MensagensAteAgora()))
@@ -83,7 +83,7 @@ Public Class EnvioTestes
     End Sub
 
     <Fact>
-    Public Sub J9_CancelamentoAceitoDevolveEstoque()
+    Public Sub CancelamentoAceitoDevolveEstoque()
         Dim nota = NotaAutorizada()
         Dim chave = CStr(nota("chave"))
         Executar("insert into saida (nfe, baixa) values (1, 'S')")
@@ -113,7 +113,7 @@ Public Class EnvioTestes
     End Sub
 
     <Fact>
-    Public Sub J10_CartaDeCorrecaoEnviada()
+    Public Sub CartaDeCorrecaoEnviada()
         Dim chave = CStr(NotaAutorizada()("chave"))
         File.WriteAllText(Arquivo("NFE", "CARTA", "CARTA1.XML"), Evento("110110", chave, "<descEvento>Carta de Correcao</descEvento><xCorrecao>Correcao do endereco do destinatario</xCorrecao><xCondUso>A Carta de Correcao e disciplinada pelo paragrafo 1o-A do art. 7o do Convenio S/N, de 15 de dezembro de 1970</xCondUso>"))
         Executar("insert into NOTAFISCALCARTACORRECAO (idcarta, sequencia, nomearquivo, chavedeacesso, situacao) values (1, 1, 'CARTA1.XML', '" & chave & "', 'X')")
@@ -131,7 +131,7 @@ Public Class EnvioTestes
     End Sub
 
     <Fact>
-    Public Sub J11_InutilizacaoHomologadaAjustaContador()
+    Public Sub InutilizacaoHomologadaAjustaContador()
         Iniciar()
         File.WriteAllText(Arquivo("NFE", "INUTILIZACAO", "INUT1.XML"),
             "<inutNFe xmlns=""" & NS & """ versao=""4.00""><infInut Id=""ID35" & Format(Now, "yy") & "1122233300018155002000000010000000020""><tpAmb>1</tpAmb><xServ>INUTILIZAR</xServ><cUF>35</cUF><ano>" & Format(Now, "yy") & "</ano>" &
@@ -158,14 +158,14 @@ Public Class EnvioTestes
     End Sub
 
     <Fact>
-    Public Sub J12_CodigosDeBarrasAuxiliares()
+    Public Sub CodigosDeBarrasAuxiliares()
         Iniciar()
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, situacao, chave, pdf_fsda, codigobarraadicional) values (5, 'NFE000005.XML', 1, '', 'S', '35261211222333000181550010000000051000101305', 'N', '3512345678901234')")
         Assert.True(Esperar(Function() File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "AUX3512345678901234.JPG")) AndAlso File.Exists(Arquivo("NFE", "DANF", "CODIGOBARRA", "NFE000005.JPG"))), String.Join(" | ", MensagensAteAgora()))
     End Sub
 
     <Fact>
-    Public Sub J13_DownloadDeNotaRecebida()
+    Public Sub DownloadDeNotaRecebida()
         Iniciar()
         Dim chave = "35261245872136000120550010000045211703159422"
         Executar("insert into downloadnfe (chave, situacao, nomefornecedor, operacao) values ('" & chave & "', 'X', 'DISTRIBUIDORA', 1)")
@@ -183,7 +183,7 @@ Public Class EnvioTestes
     End Sub
 
     <Fact>
-    Public Sub J13_EmHomologacaoPelasReferenciasDoAmbienteNacional()
+    Public Sub EmHomologacaoPelasReferenciasDoAmbienteNacional()
         Iniciar()
         Dim chave = "41261278301452000109550010000880121135724683"
         Try

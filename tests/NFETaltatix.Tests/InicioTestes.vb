@@ -1,7 +1,7 @@
 Public Class InicioTestes
 
     <Fact>
-    Public Sub J1_InicioLeUdlEmpresaECertificado()
+    Public Sub InicioLeUdlEmpresaECertificado()
         Iniciar()
         Dim f = Principal
         Assert.True(Ui(Function() f.TUF.Text) = "SP", String.Join(" | ", MensagensAteAgora()))
@@ -15,7 +15,7 @@ Public Class InicioTestes
     End Sub
 
     <Fact>
-    Public Sub J1_SemUdlOuSemEmpresaAvisa()
+    Public Sub SemUdlOuSemEmpresaAvisa()
         Iniciar()
         Dim udl = Path.Combine(Path.GetDirectoryName(GetType(FrmPrincipal).Assembly.Location), "TALTATIX.UDL")
         File.Move(udl, udl & ".bak")

@@ -16,7 +16,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J2_CertificadoEscolhidoEGravadoCancelarAvisa()
+    Public Sub CertificadoEscolhidoEGravadoCancelarAvisa()
         Iniciar()
         Executar("update empresa set nomecertificado = 'CN=OUTRO'")
         ComDialogos(Sub(f) Clicar(f, "OK"), Sub() Clicar(Principal.btnAdicionarCertificado))
@@ -36,7 +36,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J3_J4_AmbienteVaiNoTpAmbDoStatus()
+    Public Sub AmbienteVaiNoTpAmbDoStatus()
         Iniciar()
         Try
             Ui(Sub() Principal.TAmbiente.SelectedIndex = 1)
@@ -54,7 +54,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J5_ConsultaDaNotaPelaChave()
+    Public Sub ConsultaDaNotaPelaChave()
         Iniciar()
         Ui(Sub() Principal.txtChaveNFE.Text = ChaveFornecedor1)
         Clicar(Principal.btnconsulta)
@@ -68,7 +68,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J6_CodigoDeBarrasDaChave()
+    Public Sub CodigoDeBarrasDaChave()
         Iniciar()
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, situacao, chave) values (7, 'nfe000007.xml', 1, '', 'S', '35261211222333000181550010000000071000141701')")
         Ui(Sub() Principal.txtChaveNFE.Text = "35261211222333000181550010000000071000141701")
@@ -84,7 +84,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J7_ValidacaoListaErrosDoSchema()
+    Public Sub ValidacaoListaErrosDoSchema()
         Iniciar()
         Dim valida = Path.Combine(Raiz, "stubs", "Sefaz", "notas", "fornecedor1-procNFe.xml")
         Dim invalida = Path.Combine(Path.GetTempPath(), "sem-emit.xml")
@@ -104,7 +104,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J14_CorrecaoAutomaticaPeloRecibo()
+    Public Sub CorrecaoAutomaticaPeloRecibo()
         Dim nota = NotaAutorizada()
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, protocolo) values (9, 'NFE000009.XML', 1, '', '', 'N', '350000000000999', '')")
         Clicar(Principal.btnCorrigirNotas)
@@ -129,7 +129,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J15_CorrecaoManualComSenhaDoDia()
+    Public Sub CorrecaoManualComSenhaDoDia()
         Iniciar()
         Dim senha = CStr(35 + Now.Day) & CStr(17 + Now.Month)
         Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo) values (8, 'NFE000008.XML', 1, '', '', 'N', '')")
@@ -176,7 +176,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J16_AlterarNumeroComSenhas()
+    Public Sub AlterarNumeroComSenhas()
         Iniciar()
         Dim numero = "50"
         Dim restrita = Ui(Function() Principal.CalculaSenhaSuperRestrita(CGC))
@@ -208,7 +208,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J17_PesquisaDasNotasEmitidas()
+    Public Sub PesquisaDasNotasEmitidas()
         Dim nota = NotaAutorizada()
         Dim chave = CStr(nota("chave"))
         Dim linhas As New List(Of String)
@@ -239,7 +239,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J18_J19_NotasRecebidasPorNsu()
+    Public Sub NotasRecebidasPorNsu()
         Iniciar()
         Assert.Equal(900000, Ui(Function() Principal.TimeDownload.Interval))
         Ui(Sub() Chamar(Principal, "TimeDownload_Tick", Principal, EventArgs.Empty))
@@ -266,7 +266,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J20_ExportaXmlAutorizadosDoPeriodo()
+    Public Sub ExportaXmlAutorizadosDoPeriodo()
         NotaAutorizada()
         Dim destino = Path.Combine(Path.GetTempPath(), "exportados")
         Directory.CreateDirectory(destino)
@@ -293,7 +293,7 @@ Public Class TelaTestes
     End Sub
 
     <Fact>
-    Public Sub J21_FecharMinimizarEIconeDaBandeja()
+    Public Sub FecharMinimizarEIconeDaBandeja()
         Iniciar()
         Ui(Sub() Principal.Show())
         LimparMensagens()
