@@ -114,7 +114,14 @@ Public Class EnvioTestes
 
     <Fact>
     Public Sub CartaDeCorrecaoEnviada()
-        Dim chave = CStr(NotaAutorizada()("chave"))
+        ' A note of its own: note 1 may be cancelled already, and a cancelled note takes no letter.
+        ' Its number (60) lies outside the range that the search of issued notes covers.
+        Dim demo = Text.RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(Raiz, "stubs", "dados.sql")), "<NFe .*</NFe>").Value
+        NotaAutorizada()
+        Executar("update numnfe set numnfe = 60 where serie = 1")
+        Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (23, 'NFE000023.XML', 1, '', '', 'X', '', 'N', '" & demo & "')")
+        Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 23")) = "S"), String.Join(" | ", MensagensAteAgora()))
+        Dim chave = CStr(Valor("select chave from notafiscal where idnota = 23"))
         File.WriteAllText(Arquivo("NFE", "CARTA", "CARTA1.XML"), Evento("110110", chave, "<descEvento>Carta de Correcao</descEvento><xCorrecao>Correcao do endereco do destinatario</xCorrecao><xCondUso>A Carta de Correcao e disciplinada pelo paragrafo 1o-A do art. 7o do Convenio S/N, de 15 de dezembro de 1970</xCondUso>"))
         Executar("insert into NOTAFISCALCARTACORRECAO (idcarta, sequencia, nomearquivo, chavedeacesso, situacao) values (1, 1, 'CARTA1.XML', '" & chave & "', 'X')")
         Executar("insert into NOTAFISCALCARTACORRECAO (idcarta, sequencia, nomearquivo, chavedeacesso, situacao) values (2, 2, 'FALTA.XML', '" & chave & "', 'X')")
