@@ -120,8 +120,6 @@ Partial Public Class FrmPrincipal
                 ' Only the first pending note is processed per call.
                 idnota = ds.Tables(0).Rows(0)(0)
                 arquivo = ds.Tables(0).Rows(0)(1).ToString.Trim
-                Dim caminho As String
-                caminho = Application.StartupPath.ToUpper + "\nfe\cancelamento\" & arquivo
                 XMLCancelamento = ds.Tables(0).Rows(0)("XMLCancelamento").ToString.Trim
                 ' Loading and re-serialising normalises the stored text before signing. Malformed
                 ' XML throws here, and the handler resets cancelado to 'N'.
