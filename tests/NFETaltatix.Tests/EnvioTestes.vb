@@ -12,6 +12,16 @@ Public Class EnvioTestes
             "<tpEvento>" & tpEvento & "</tpEvento><nSeqEvento>1</nSeqEvento><verEvento>1.00</verEvento><detEvento versao=""1.00"">" & detalhe & "</detEvento></infEvento></evento></envEvento>"
     End Function
 
+    ''' <summary>The demo note's XML (stubs/dados.sql), as the ERP writes it into xml1.</summary>
+    Private Shared Function NotaDemo() As String
+        Return Text.RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(Raiz, "stubs", "dados.sql")), "<NFe .*</NFe>").Value
+    End Function
+
+    ''' <summary>Queues a note of series 1 for the send timer, as the ERP does.</summary>
+    Private Shared Sub Enfileirar(idnota As Integer, xml1 As String)
+        Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (" & idnota & ", 'NFE" & idnota.ToString("000000") & ".XML', 1, '', '', 'X', '', 'N', '" & xml1 & "')")
+    End Sub
+
     <Fact>
     Public Sub NotaNaFilaEAutorizada()
         Dim nota = NotaAutorizada()
@@ -32,15 +42,14 @@ Public Class EnvioTestes
     <Fact>
     Public Sub NotaRejeitadaFicaNComMotivo()
         Iniciar()
-        Dim demo = Text.RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(Raiz, "stubs", "dados.sql")), "<NFe .*</NFe>").Value
-        Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (20, 'NFE000020.XML', 1, '', '', 'X', '', 'N', '" & demo.Replace("<cUF>35</cUF>", "<cUF>41</cUF>") & "')")
+        Dim demo = NotaDemo()
+        Enfileirar(20, demo.Replace("<cUF>35</cUF>", "<cUF>41</cUF>"))
         Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 20")) = "N"), String.Join(" | ", MensagensAteAgora()))
         Assert.Contains("Rejei", CStr(Valor("select informacoes from notafiscal where idnota = 20")))
 
         ' A note of the old layout (dEmi, no dhEmi) gets no key: it leaves the queue with the error and
         ' is neither signed nor sent.
-        Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (21, 'NFE000021.XML', 1, '', '', 'X', '', 'N', '" &
-                 Text.RegularExpressions.Regex.Replace(demo, "<dhEmi>(.{10})[^<]*</dhEmi>", "<dEmi>$1</dEmi>") & "')")
+        Enfileirar(21, Text.RegularExpressions.Regex.Replace(demo, "<dhEmi>(.{10})[^<]*</dhEmi>", "<dEmi>$1</dEmi>"))
         Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 21")) = "N"), String.Join(" | ", MensagensAteAgora()))
         Assert.True(Esperar(Function() Ui(Function() Principal.TimerEnvio.Enabled)))
         Assert.StartsWith("Erro ao realizar leitura/gravação do arquivo", CStr(Valor("select informacoes from notafiscal where idnota = 21")))
@@ -50,7 +59,6 @@ Public Class EnvioTestes
 
     <Fact>
     Public Sub ConsultaDoReciboSemRespostaGuardaORecibo()
-        Dim demo = Text.RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(Raiz, "stubs", "dados.sql")), "<NFe .*</NFe>").Value
         NotaAutorizada()
         Dim configuracao = "NFeRetAutorizacao4_Producao"
         Dim endereco = CStr(Global.NFETaltatix.My.MySettings.Default(configuracao))
@@ -59,7 +67,7 @@ Public Class EnvioTestes
             ' The batch is received, then its receipt query finds no service: the note keeps the receipt.
             ' Its number (40) lies outside the range that the search of issued notes covers.
             Executar("update numnfe set numnfe = 40 where serie = 1")
-            Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (22, 'NFE000022.XML', 1, '', '', 'X', '', 'N', '" & demo & "')")
+            Enfileirar(22, NotaDemo())
             Assert.True(Esperar(Function() CStr(Valor("select informacoes from notafiscal where idnota = 22")) = "NÃO FOI POSSIVEL COMUNICAR COM O WEBSERVICE"), String.Join(" | ", MensagensAteAgora()))
             Assert.True(Esperar(Function() Ui(Function() Principal.TimerEnvio.Enabled)))
             Assert.NotEqual("", CStr(Valor("select recibo from notafiscal where idnota = 22")))
@@ -116,10 +124,9 @@ Public Class EnvioTestes
     Public Sub CartaDeCorrecaoEnviada()
         ' A note of its own: note 1 may be cancelled already, and a cancelled note takes no letter.
         ' Its number (60) lies outside the range that the search of issued notes covers.
-        Dim demo = Text.RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(Raiz, "stubs", "dados.sql")), "<NFe .*</NFe>").Value
         NotaAutorizada()
         Executar("update numnfe set numnfe = 60 where serie = 1")
-        Executar("insert into notafiscal (idnota, nomearquivo, serie, informacoes, chave, situacao, recibo, cancelado, xml1) values (23, 'NFE000023.XML', 1, '', '', 'X', '', 'N', '" & demo & "')")
+        Enfileirar(23, NotaDemo())
         Assert.True(Esperar(Function() CStr(Valor("select situacao from notafiscal where idnota = 23")) = "S"), String.Join(" | ", MensagensAteAgora()))
         Dim chave = CStr(Valor("select chave from notafiscal where idnota = 23"))
         File.WriteAllText(Arquivo("NFE", "CARTA", "CARTA1.XML"), Evento("110110", chave, "<descEvento>Carta de Correcao</descEvento><xCorrecao>Correcao do endereco do destinatario</xCorrecao><xCondUso>A Carta de Correcao e disciplinada pelo paragrafo 1o-A do art. 7o do Convenio S/N, de 15 de dezembro de 1970</xCondUso>"))
